@@ -1062,7 +1062,7 @@ Public Class CMainModule
                         ' Each file has its own Try, so the remaining files are still converted
                         ' after one fails.
                         Try
-                            Dim res As String = MConvert.convert(fullFilename, targetfileFormat)
+                            Dim res As String = MConvert.ConvertModel(fullFilename, targetfileFormat)
                             ' Only the exact, case-sensitive text "OK" counts as success. Any
                             ' other returned text is turned into an error message for that file.
                             If String.Equals("OK", res) Then

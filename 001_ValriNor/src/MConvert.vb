@@ -5,7 +5,7 @@ Module MConvert
   ''' <summary>
   ''' Returns "OK" on success. Otherwise it returns a resource message or the exception text.
   ''' </summary>
-  Public Function convert(ByVal modelFullName As String, targetFormat As String) As String
+  Public Function ConvertModel(ByVal modelFullName As String, targetFormat As String) As String
     Try
       logStart(4)
       'Check prerequisites

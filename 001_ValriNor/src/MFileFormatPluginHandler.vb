@@ -1,8 +1,8 @@
 Imports System.IO
-Imports FenraTraCreoParametricConnector
-Imports FenraTraComConnector
-Imports FenraTraComDataTypes
-Imports FenraTraComService
+Imports XPlmCreoParametricConnector
+Imports XPlmComConnector
+Imports XPlmComDataTypes
+Imports XPlmComService
 
 Module MFileFormatPluginHandler
 
@@ -36,13 +36,45 @@ Module MFileFormatPluginHandler
 
 
     ''' <summary>
+    ''' Runs methodName in the in-proc script engine through the global service and returns when
+    ''' it is done. The request holds the fields of pInput, the whole pInput as InputDocument and
+    ''' the method as CALLBACKINPUTMETHOD; the answer arrives in m_Data through
+    ''' _GlobalService_ParameterListEvent.
+    ''' </summary>
+    Private Function _CallCreoPDMPScriptEngineViaComService(ByRef pInput As CXPlmDocument, ByRef pOutput As CXPlmDocument, methodName As String) As Boolean
+        _CallCreoPDMPScriptEngineViaComService = False
+        Try
+            logStart(2)
+            Dim globalFC As IFieldCollection = New CFieldCollection()
+            If Not pInput.ParameterList Is Nothing Then globalFC.Update(pInput.ParameterList.FieldCollection.clone())
+            globalFC.RemoveByName("InputDocument")
+            globalFC.AddField("InputDocument", pInput)
+            globalFC.RemoveByName("CALLBACKINPUTMETHOD")
+            globalFC.AddField("CALLBACKINPUTMETHOD", methodName)
+
+            AddHandler CGlobalService.ParameterListEvent, AddressOf _GlobalService_ParameterListEvent
+            Try
+                Dim globalService As New CGlobalService()
+                globalService.FieldCollection = globalFC
+            Finally
+                RemoveHandler CGlobalService.ParameterListEvent, AddressOf _GlobalService_ParameterListEvent
+            End Try
+            _CallCreoPDMPScriptEngineViaComService = True
+        Catch ex As Exception
+            errorhandler(ex)
+        Finally
+            logEnd(2)
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Compares case-insensitively against the names from GetOpenDocuments. A missing list means
     ''' not open.
     ''' </summary>
     Private Function isDocumentAlreadyOpen(ByVal modelFullName As String) As Boolean
         Dim result As Boolean = False
 
-        Dim openDocs As IFieldCollection = fenratraCAD.GetOpenDocuments("")
+        Dim openDocs As IFieldCollection = xplmCAD.GetOpenDocuments("")
         If Not openDocs Is Nothing Then
             For Each fi As CField In openDocs
                 If stringEqualsIgnoreCase(fi.StringValue, modelFullName) Then
@@ -65,11 +97,11 @@ Module MFileFormatPluginHandler
         Dim result As Boolean = False
         Try
             logStart(2)
-            If fenratraUtilities Is Nothing Then
-                fenratraUtilities = New CXPlmUtilities
+            If xplmUtilities Is Nothing Then
+                xplmUtilities = New CXPlmUtilities
             End If
             Dim extension As String
-            extension = fenratraUtilities.GetExtension(modelFullName)
+            extension = xplmUtilities.GetExtension(modelFullName)
             If Not String.IsNullOrEmpty(extension) Then
                 ' Extensions without view-only support fall back to a full load, which still
                 ' returns False, so the caller will not remove that model afterwards. An empty
@@ -79,7 +111,7 @@ Module MFileFormatPluginHandler
                         log(4, "LoadViewOnly from Creo Parametric Connector is called.")
                         ' A return of 0 counts as failure and any other value as success, which is
                         ' the only case that returns True.
-                        If fenratraCAD.LoadViewOnly(modelFullName) = 0 Then
+                        If xplmCAD.LoadViewOnly(modelFullName) = 0 Then
                             log(4, "LoadViewOnly from Creo Parametric Connector returned 0")
                         Else
                             log(4, "LoadViewOnly from Creo Parametric Connector was successful.")
@@ -116,12 +148,12 @@ Module MFileFormatPluginHandler
                 ' the model is not open, so we need to open it now
                 If onlyLoadIfNotOpen = True Then
                     log(4, "Load from Creo Parametric Connector is called.")
-                    fenratraCAD.Load(modelFullName, 0)
+                    xplmCAD.Load(modelFullName, 0)
                     log(4, "Load from Creo Parametric Connector is done.")
                 Else
 
                     log(4, "Open from Creo Parametric Connector is called.")
-                    fenratraCAD.Open(modelFullName)
+                    xplmCAD.Open(modelFullName)
                     log(4, "Open from Creo Parametric Connector is done.")
                 End If
 
@@ -160,10 +192,10 @@ Module MFileFormatPluginHandler
                 Dim configDataset As CStructure = Nothing
 
                 ' Save the config structure in both cases.
-                If fenratraUtilities Is Nothing Then
-                    fenratraUtilities = New CXPlmUtilities
+                If xplmUtilities Is Nothing Then
+                    xplmUtilities = New CXPlmUtilities
                 End If
-                Dim strDisplayGenericTab As String = fenratraUtilities.GetProperty("CreoParametricPDMPDisplayGenericTabInDataCard")
+                Dim strDisplayGenericTab As String = xplmUtilities.GetProperty("CreoParametricPDMPDisplayGenericTabInDataCard")
                 ' With "Always", the generic entry is returned even for models without members.
                 ' Otherwise the structure is created only when member data exists, and "generic"
                 ' is still its first entry.
@@ -249,7 +281,7 @@ Module MFileFormatPluginHandler
 
             ' get document
             Dim retDocument As IXPlmDocument
-            retDocument = fenratraCAD.GetDocument(fileFullName, traverseOptions)
+            retDocument = xplmCAD.GetDocument(fileFullName, traverseOptions)
             If Not retDocument Is Nothing Then
                 If Not retDocument.ParameterList Is Nothing Then
                     log(3, retDocument.ParameterList)
@@ -417,7 +449,7 @@ Module MFileFormatPluginHandler
                 traverseOptions.Filter.AddField("GetMemberPerLevel", "true")
 
 
-                creoResult = fenratraCAD.GetDocument(ModelFullName, traverseOptions)
+                creoResult = xplmCAD.GetDocument(ModelFullName, traverseOptions)
 
                 If Not connect(ModelFullName) Then Exit Sub
 
@@ -430,9 +462,9 @@ Module MFileFormatPluginHandler
                 Dim tableName As String = String.Empty
                 Dim dataCardTable As ITable = Nothing
 
-                If fenratraUtilities Is Nothing Then fenratraUtilities = New CXPlmUtilities
-                Dim Extension As String = fenratraUtilities.GetExtension(ModelFullName)
-                Dim strModelfullName1 As String = fenratraUtilities.GetPathByFullname(ModelFullName)
+                If xplmUtilities Is Nothing Then xplmUtilities = New CXPlmUtilities
+                Dim Extension As String = xplmUtilities.GetExtension(ModelFullName)
+                Dim strModelfullName1 As String = xplmUtilities.GetPathByFullname(ModelFullName)
                 ' Both parts are lower-cased, so the lookup key does not depend on the case of
                 ' ModelFullName. It has to match the name under which the data-card tables are
                 ' kept.
@@ -537,7 +569,7 @@ Module MFileFormatPluginHandler
                            creoResult.ParameterList.FieldCollection IsNot Nothing Then
                             modelExtension = creoResult.ParameterList.FieldCollection.getItemByName2("ModelExtension")
                         End If
-                        If stringEqualsIgnoreCase(fenratraUtilities.GetProperty("CreoParametricPDMPDisplayGenericTabInDataCard"), "Always") AndAlso
+                        If stringEqualsIgnoreCase(xplmUtilities.GetProperty("CreoParametricPDMPDisplayGenericTabInDataCard"), "Always") AndAlso
                             supportsConfiguration(modelExtension) Then
                             models.Add("generic", creoResult.ParameterList.FieldCollection.getItemByName2("ModelFullName"))
                         Else
@@ -569,7 +601,7 @@ Module MFileFormatPluginHandler
                             ModelFullNameToGet = genericModelFullName.Value
                         End If
 
-                        fenratraCAD.GetProperties(ModelFullNameToGet, dataStructureCollection)
+                        xplmCAD.GetProperties(ModelFullNameToGet, dataStructureCollection)
                         For Each struct As CStructure In dataStructureCollection
                             Dim structIOD As CStructure = New CStructure
                             ' Output structure names carry the key as a prefix, for example
@@ -689,7 +721,7 @@ Module MFileFormatPluginHandler
 
             ' While the post-copy-all handler runs, no attribute is written, but an empty list is
             ' still published.
-            If GetBoolFromStringVal(fenratraGlobalService.GetProperty("InPostCopyAllHandler")) Then
+            If GetBoolFromStringVal(xplmGlobalService.GetProperty("InPostCopyAllHandler")) Then
                 log(3, "The Creo Parametric Post Copy All Handler is running. AttribSet is cancelled here.")
                 Dim pList As New CParameterList()
                 iGlobal.ParameterList = pList
@@ -753,7 +785,7 @@ Module MFileFormatPluginHandler
                                 rootName = fileNameTarget
                             End If
 
-                            fenratraCAD.SetProperty(rootName, attributeName, attributeValue, 0)
+                            xplmCAD.SetProperty(rootName, attributeName, attributeValue, 0)
 
                         Next
 
@@ -776,7 +808,7 @@ Module MFileFormatPluginHandler
                 ' Only ModelFullName is saved, even when member instances were written. If
                 ' GetDocument returns Nothing, the resulting exception is caught and an empty list
                 ' is published.
-                creoVersionFullName = fenratraCAD.GetDocument(ModelFullName, Nothing).ParameterList.FieldCollection.getItemByName2("ModelFullNameVersion")
+                creoVersionFullName = xplmCAD.GetDocument(ModelFullName, Nothing).ParameterList.FieldCollection.getItemByName2("ModelFullNameVersion")
 
                 ArrangeModelFullNameVersionToModelFullName(creoVersionFullName, ModelFullName)
 
@@ -993,7 +1025,7 @@ Module MFileFormatPluginHandler
 
             ' During a Creo rename the references are already handled, so nothing is changed here.
             ' An empty list is still published for the waiting caller.
-            If GetBoolFromStringVal(fenratraGlobalService.GetProperty("InRename")) Then
+            If GetBoolFromStringVal(xplmGlobalService.GetProperty("InRename")) Then
                 log(3, "The Creo Parametric Rename command is handling everything correctly. No action wihtin RefSetPath is required.")
                 Dim emptyList As New CParameterList()
                 iGlobal.ParameterList = emptyList
@@ -1065,12 +1097,12 @@ Module MFileFormatPluginHandler
                     refId = childToRename.ParameterList.FieldCollection.getItemByName2("mpbRefId")
                     filePath = childToRename.ParameterList.FieldCollection.getItemByName2("mbsPath")
 
-                    If fenratraUtilities Is Nothing Then fenratraUtilities = New CXPlmUtilities
-                    nameFromRefId = fenratraUtilities.GetNameByPath(refId)
-                    nameFromPath = fenratraUtilities.GetNameByPath(filePath)
+                    If xplmUtilities Is Nothing Then xplmUtilities = New CXPlmUtilities
+                    nameFromRefId = xplmUtilities.GetNameByPath(refId)
+                    nameFromPath = xplmUtilities.GetNameByPath(filePath)
                     Dim dirFromRefId As String
-                    dirFromRefId = fenratraUtilities.GetPathByFullname(refId)
-                    dirFromPath = fenratraUtilities.GetPathByFullname(filePath)
+                    dirFromRefId = xplmUtilities.GetPathByFullname(refId)
+                    dirFromPath = xplmUtilities.GetPathByFullname(filePath)
 
                     ' Names are compared case-insensitively, so a reference that differs from the
                     ' file name only in letter case gets no copy and no rename. For a differing
@@ -1083,7 +1115,7 @@ Module MFileFormatPluginHandler
                         ' This object is to rename.
                         ' do we need readonly access?
 
-                        If fenratraUtilities.FileAccess(filePath, 6) = False Then
+                        If xplmUtilities.FileAccess(filePath, 6) = False Then
                             ' at least write access (6 = write+read)
                             Dim fi As New FileInfo(filePath)
                             ' Read-only is cleared only when write access is missing, and reset =
@@ -1102,7 +1134,7 @@ Module MFileFormatPluginHandler
 
                         ' and another change of file system ID:
                         renameValue = Path.Combine(dirFromPath, nameFromRefId)
-                        fenratraUtilities.FileCopy(filePath, renameValue)
+                        xplmUtilities.FileCopy(filePath, renameValue)
 
                         If Not filesToChangeCase.ContainsKey(filePath.ToLower) Then
                             filesToChangeCase.Add(filePath.ToLower, renameValue)
@@ -1133,7 +1165,7 @@ Module MFileFormatPluginHandler
                 ' Mode 6 is read plus write, as the first loop notes. The parent must be writable
                 ' for the saves in the loop, and fileIsReadOnly remembers to restore read-only at
                 ' the end.
-                If Not fenratraUtilities.FileAccess(inputDocumentName, 6) Then    ' test for Access write+read ot the file
+                If Not xplmUtilities.FileAccess(inputDocumentName, 6) Then    ' test for Access write+read ot the file
                     log(3, "Make file " & inputDocumentName & " writable")
                     Dim fi As New FileInfo(inputDocumentName)
                     fi.IsReadOnly = False
@@ -1165,24 +1197,24 @@ Module MFileFormatPluginHandler
                         ' but on loading the parent file
 
 
-                        fenratraCAD.Load(renamedFilename, 0)
+                        xplmCAD.Load(renamedFilename, 0)
                         Try
                             log(3, "Reference change ahead")
                             ' Rename failures are logged and swallowed so the remaining children
                             ' are still processed. The temporary copy is removed either way.
-                            fenratraCAD.Rename(renamedFilename, filePath, True)
+                            xplmCAD.Rename(renamedFilename, filePath, True)
                             log(3, "Reference is changed from " & renamedFilename & " to " & filePath)
                         Catch ex As Exception
                             log(3, "Exception during Rename: " & ex.ToString)
                         End Try
-                        fenratraUtilities.FileRemove(renamedFilename)
+                        xplmUtilities.FileRemove(renamedFilename)
                     End If
 
                     log(3, "Save father to hard disk")
 
                     ' The parent is saved once per child, also for children that needed no rename,
                     ' so the file on disk reflects every rename done so far.
-                    fenratraCAD.Save(inputDocumentName)
+                    xplmCAD.Save(inputDocumentName)
 
                     ' possibly reset the readonly state
                     If filesWithoutReadonly.ContainsKey(filePath.ToLower) Then
@@ -1205,7 +1237,7 @@ Module MFileFormatPluginHandler
 
                 ' The version name has to be read while the parent is still in the session,
                 ' because deleteThisObject on the next line removes it.
-                creoResult2 = fenratraCAD.GetDocument(inputDocumentName, Nothing)
+                creoResult2 = xplmCAD.GetDocument(inputDocumentName, Nothing)
 
                 ' Delete the duplicated rootfile
                 deleteThisObject(inputDocumentName)
@@ -1352,11 +1384,11 @@ Module MFileFormatPluginHandler
                 resultScan.Add(CreoResult)
             End If
 
-            ' Retrieve the value of fenratraUtilities.GetProperty("CreoParametricPDMPRetrieveConfigurationStructure")
-            If fenratraUtilities Is Nothing Then
-                fenratraUtilities = New CXPlmUtilities
+            ' Retrieve the value of xplmUtilities.GetProperty("CreoParametricPDMPRetrieveConfigurationStructure")
+            If xplmUtilities Is Nothing Then
+                xplmUtilities = New CXPlmUtilities
             End If
-            Dim strRetrieveConfigurationStructure As String = fenratraUtilities.GetProperty("CreoParametricPDMPRetrieveConfigurationStructure")
+            Dim strRetrieveConfigurationStructure As String = xplmUtilities.GetProperty("CreoParametricPDMPRetrieveConfigurationStructure")
 
             ' With "GenericAndActiveConfiguration", a second entry is added for the file named in
             ' CurrentConfigurationFileName, traversed the same way.
@@ -1486,10 +1518,10 @@ Module MFileFormatPluginHandler
                         iStructure.FieldCollection.Count > 0 Then
                         creoResult.ParameterList.FieldCollection.AddField("ModelConfiguration", "generic")
                     Else
-                        If fenratraUtilities Is Nothing Then
-                            fenratraUtilities = New CXPlmUtilities
+                        If xplmUtilities Is Nothing Then
+                            xplmUtilities = New CXPlmUtilities
                         End If
-                        If stringEqualsIgnoreCase(fenratraUtilities.GetProperty("CreoParametricPDMPDisplayGenericTabInDataCard"), "Always") Then
+                        If stringEqualsIgnoreCase(xplmUtilities.GetProperty("CreoParametricPDMPDisplayGenericTabInDataCard"), "Always") Then
                             creoResult.ParameterList.FieldCollection.AddField("ModelConfiguration", "generic")
                         Else
                             creoResult.ParameterList.FieldCollection.AddField("ModelConfiguration", "")
@@ -1543,10 +1575,10 @@ Module MFileFormatPluginHandler
                 configInfoDoc.ParameterList = New CParameterList()
                 Dim fi As IFieldCollection = New CFieldCollection()
                 fi.AddField("ModelFullName", modelFullNameConfig)
-                If fenratraUtilities Is Nothing Then
-                    fenratraUtilities = New CXPlmUtilities
+                If xplmUtilities Is Nothing Then
+                    xplmUtilities = New CXPlmUtilities
                 End If
-                Dim strFname As String = fenratraUtilities.GetNameByPath(modelFullNameConfig)
+                Dim strFname As String = xplmUtilities.GetNameByPath(modelFullNameConfig)
                 fi.AddField("ModelName", strFname)
                 Dim strConfiguration As String = ""
                 'determine the member name if the model is a family table member
@@ -1562,7 +1594,7 @@ Module MFileFormatPluginHandler
                         iStructure.FieldCollection.Count > 0 Then
                             strConfiguration = "generic"
                         Else
-                            If stringEqualsIgnoreCase(fenratraUtilities.GetProperty("CreoParametricPDMPDisplayGenericTabInDataCard"), "Always") Then
+                            If stringEqualsIgnoreCase(xplmUtilities.GetProperty("CreoParametricPDMPDisplayGenericTabInDataCard"), "Always") Then
                                 strConfiguration = "generic"
                             End If
                         End If

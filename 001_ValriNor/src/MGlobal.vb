@@ -9,10 +9,14 @@ Module MGlobal
   Public xplmApp As CXPlmComApplication
   Public xplmCAD As CCreoParametric
   Public xplmUtilities As CXPlmUtilities
+  Public xplmPLM As PDMPConnector.CPDMPConnector
   Public comLog As XPlmComLog.LogManager = Nothing
   Public errorMessage As String
   Public errorHandlerType As Long
   Public Const RESOURCE_IDENT As String = "PROE"
+  Public Const g_LogLevel_Production As Integer = 1
+  Public Const g_LogLevel_BugTracing As Integer = 5
+  Public Const g_LogLevel_Debug As Integer = 8
   '--- Resource fields ---
   Public pdmpLoggingTagName As String = "ValriNor"
   Public transactionXmlFile As String = "PDMPCreoParametricTransaction.xml"

@@ -3592,7 +3592,7 @@ Module MUtilities
     ''' The values match the integers read from PDMPErrorSilent by getErrorHandlerType.
     ''' </summary>
     <System.Runtime.InteropServices.ComVisible(False)>
-    Public Enum ErrorHandlerType As Long
+    Private Enum ErrorHandlerType As Long
         NonSilent = 0
         Silent = 1
     End Enum

@@ -16,8 +16,8 @@ Public Class RenameInputUI
 
     Private Sub RenameInputUI_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
-        Dim msg As String = MGlobal.fenratraApp.GetMessage("PDMP0104")
-        Dim msg2 As String = MGlobal.fenratraApp.GetMessage("PDMP0105")
+        Dim msg As String = MGlobal.xplmApp.GetMessage("PDMP0104")
+        Dim msg2 As String = MGlobal.xplmApp.GetMessage("PDMP0105")
         Me.Text = msg2
         Label1.Text = String.Format(msg, originalFileName)
     End Sub
@@ -51,19 +51,19 @@ Public Class RenameInputUI
 
         Dim error_message As String = ""
         If MUtilities.stringEqualsIgnoreCase(origName, newName) Then
-            error_message = MGlobal.fenratraApp.GetMessage("PDMP0106")
+            error_message = MGlobal.xplmApp.GetMessage("PDMP0106")
             Return error_message
         End If
 
         ' The limit counts the extension too.
         If newName.Length > 31 Then
-            error_message = MGlobal.fenratraApp.GetMessage("PDMP0107")
+            error_message = MGlobal.xplmApp.GetMessage("PDMP0107")
             Return error_message
         End If
 
         For Each ch As Char In System.IO.Path.GetInvalidFileNameChars
             If newName.Contains(ch) Then
-                error_message = MGlobal.fenratraApp.GetMessage("PDMP0108")
+                error_message = MGlobal.xplmApp.GetMessage("PDMP0108")
                 Return error_message
             End If
         Next
@@ -74,7 +74,7 @@ Public Class RenameInputUI
         Dim fileType As String = splitNames(splitNames.Length - 1)
 
         If newName.EndsWith("." & fileType) = False Then
-            error_message = MGlobal.fenratraApp.GetMessage("PDMP0109")
+            error_message = MGlobal.xplmApp.GetMessage("PDMP0109")
             Return error_message
         End If
 

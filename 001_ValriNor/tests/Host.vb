@@ -1,0 +1,120 @@
+Imports System.Windows.Forms
+Imports System.Xml.Linq
+Imports XPlmCreoParametricConnector
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Plays the XPLM host for the tests: a copy of the shipped configuration as XPlmRootDir, a
+''' folder for models, an empty CAD session and the script engine created as the host does.
+''' </summary>
+Public MustInherit Class Host
+    Implements IDisposable
+
+    Protected ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "valrinor-" & Guid.NewGuid().ToString("N"))
+    Protected ReadOnly Models As String = Path.Combine(Root, "models")
+    Protected ReadOnly Engine As Object
+    Protected Shared ReadOnly PidFile As String = Path.Combine(Path.GetTempPath(), "valrinor-tests-connect.pid")
+    Protected Shared ReadOnly LogFile As String = Path.Combine(Path.GetTempPath(), "valrinor-tests.log")
+    ''' <summary>Text of every form a test answered, in order.</summary>
+    Protected ReadOnly Shown As New List(Of String)
+
+    Shared Sub New()
+        File.Delete(LogFile)
+    End Sub
+
+    Protected Sub New()
+        Directory.CreateDirectory(Models)
+        Dim config As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "config")
+        For Each file As String In Directory.GetFiles(config)
+            IO.File.Copy(file, Path.Combine(Root, Path.GetFileName(file)))
+        Next
+        Environment.SetEnvironmentVariable("XPlmRootDir", Root)
+        ' The add-in reads these once per process, at its first start.
+        SetProperty("CreoParametricPDMPConnectionIdPIDFile", PidFile)
+        SetProperty("PDMPErrorSilent", "1")
+        SetProperty("EnablePDMPLogging", "True")
+        SetProperty("PDMPLogLevel", "1")
+        SetProperty("PDMPLogFile", LogFile)
+        CCreoParametric.Models.Clear()
+        CCreoParametric.SelectedModels.Clear()
+        CCreoParametric.ActiveModel = ""
+        MGlobal.errorMessage = ""
+        MGlobal.errorHandlerType = 1
+        Engine = XPlmComConnector.CXPlmUtilities.CreateScriptEngine("ValriNor.CScriptEngine")
+    End Sub
+
+    Protected Sub SetProperty(key As String, value As String)
+        Dim file As String = Path.Combine(Root, "properties.xml")
+        Dim xml As XElement = XElement.Load(file)
+        Dim field As XElement = xml.Elements("Field").FirstOrDefault(Function(e) CStr(e.Attribute("Name")) = key)
+        If field Is Nothing Then
+            field = New XElement("Field", New XAttribute("Name", key))
+            xml.Add(field)
+        End If
+        field.SetAttributeValue("Value", value)
+        xml.Save(file)
+    End Sub
+
+    ''' <summary>A model file in the models folder: parameters as NAME=VALUE, references as file names.</summary>
+    Protected Function Model(name As String, ParamArray lines As String()) As String
+        Dim fullName As String = Path.Combine(Models, name)
+        IO.File.WriteAllLines(fullName, lines.Select(Function(l) If(l.Contains("="), "param " & l, "ref " & l)))
+        Return fullName
+    End Function
+
+    Protected Shared Function Input(ParamArray fields As String()) As CXPlmDocument
+        Dim doc As New CXPlmDocument With {.ParameterList = New CParameterList}
+        For Each f As String In fields
+            doc.ParameterList.FieldCollection.AddField(f.Substring(0, f.IndexOf("="c)), f.Substring(f.IndexOf("="c) + 1))
+        Next
+        Return doc
+    End Function
+
+    ''' <summary>Calls the entry point by name as the host does and returns pOutput.</summary>
+    Protected Function Run(method As String, Optional pInput As CXPlmDocument = Nothing) As CXPlmDocument
+        Dim pOutput As New CXPlmDocument
+        CallByName(Engine, method, CallType.Method, If(pInput, New CXPlmDocument), pOutput)
+        Return pOutput
+    End Function
+
+    ''' <summary>The list published on the global service.</summary>
+    Protected Shared Function Published() As IParameterList
+        Return New XPlmComService.CGlobalService().ParameterList
+    End Function
+
+    ''' <summary>
+    ''' While action runs, each modal form that opens is recorded in Shown and answered by
+    ''' clicking its button with the given text (or closed when there is none).
+    ''' </summary>
+    Protected Sub Answering(buttonText As String, action As Action)
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each form As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                       If Not form.Visible Then Continue For
+                                       Shown.Add(form.Text & ": " & String.Join(" | ", AllControls(form).Select(Function(c) c.Text)))
+                                       Dim button As Button = AllControls(form).OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = buttonText)
+                                       If button IsNot Nothing Then button.PerformClick() Else form.Close()
+                                   Next
+                               End Sub
+        timer.Start()
+        Try
+            action()
+        Finally
+            timer.Stop()
+            timer.Dispose()
+        End Try
+    End Sub
+
+    Private Shared Function AllControls(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("XPlmRootDir", Nothing)
+        Try
+            Directory.Delete(Root, True)
+        Catch ex As IOException
+        End Try
+    End Sub
+End Class
