@@ -297,6 +297,48 @@ namespace XPlmIntegrationCreator
             string checkCreo = buildConditions.getItemByName2("CheckCreo");
             if (StrToBool(checkCreo)) CheckCreo();
         }
+        /// <summary>
+        /// Takes the first of the given Visual Studio versions (for example "2022;2019") that is
+        /// installed with its x64 build environment, a full Visual Studio (vcvars64.bat) or the
+        /// Build Tools (VsDevCmd.bat), and hands that batch file to the build commands as
+        /// #msBuildVars# and its version as #msBuildVersion#.
+        /// </summary>
+        private void CheckMSBuild(string msBuildVersions)
+        {
+            string[] programFolders = { Environment.GetEnvironmentVariable("ProgramFiles"), Environment.GetEnvironmentVariable("ProgramFiles(x86)") };
+            foreach (string version in msBuildVersions.Split(new[] { fileSeparator, pathSeparator }, StringSplitOptions.RemoveEmptyEntries).Select(v => v.Trim()))
+            {
+                foreach (string programFolder in programFolders.Where(f => !string.IsNullOrEmpty(f)))
+                {
+                    string versionDir = Path.Combine(programFolder, "Microsoft Visual Studio", version);
+                    if (!Directory.Exists(versionDir)) continue;
+                    foreach (string editionDir in Directory.GetDirectories(versionDir))
+                    {
+                        string varsFile = File.Exists(editionDir + visualStudioVarsSubPath) ? editionDir + visualStudioVarsSubPath : editionDir + buildToolsVarsSubPath;
+                        if (!File.Exists(varsFile)) continue;
+                        variables.Add("#msBuildVars#", varsFile);
+                        variables.Add("#msBuildVersion#", version);
+                        return;
+                    }
+                }
+            }
+            ShowError($"No Visual Studio or Build Tools of the version(s) {msBuildVersions} installed. Please install one of them first.", true);
+        }
+        /// <summary>
+        /// Hands the JDK to the build commands as #javaHome#: JAVA_HOME, else the current JDK
+        /// registered under SOFTWARE\JavaSoft\JDK.
+        /// </summary>
+        private void CheckJava()
+        {
+            string javaHome = Environment.GetEnvironmentVariable("JAVA_HOME");
+            if (string.IsNullOrWhiteSpace(javaHome))
+            {
+                string version = Registry.GetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\JavaSoft\JDK", "CurrentVersion", null) as string;
+                javaHome = Registry.GetValue($@"HKEY_LOCAL_MACHINE\SOFTWARE\JavaSoft\JDK\{version}", "JavaHome", null) as string;
+            }
+            if (string.IsNullOrWhiteSpace(javaHome) || !File.Exists(Path.Combine(javaHome, "bin\\javac.exe"))) ShowError($"No Java Development Kit installed. Please install a JDK first.", true);
+            variables.Add("#javaHome#", javaHome);
+        }
         private void CheckSolidWorks()
         {
             string version = Dispatcher.Invoke(() => { return GetUserInput("Please enter the SolidWorks version as 4 digit string e. g., 2021."); });
