@@ -42,6 +42,15 @@ Public MustInherit Class Host
         MGlobal.errorMessage = ""
         MGlobal.errorHandlerType = 1
         Engine = XPlmComConnector.CXPlmUtilities.CreateScriptEngine("ValriNor.CScriptEngine")
+        Run("StartEventHandler")
+    End Sub
+
+    ''' <summary>Changes the configuration file of the run in place.</summary>
+    Protected Sub EditConfig(fileName As String, edit As Action(Of XElement))
+        Dim file As String = Path.Combine(Root, fileName)
+        Dim xml As XElement = XElement.Load(file)
+        edit(xml)
+        xml.Save(file)
     End Sub
 
     Protected Sub SetProperty(key As String, value As String)
@@ -89,9 +98,10 @@ Public MustInherit Class Host
     ''' </summary>
     Protected Sub Answering(buttonText As String, action As Action)
         Dim timer As New Timer With {.Interval = 50}
+        Dim answered As New HashSet(Of Form)
         AddHandler timer.Tick, Sub()
                                    For Each form As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                       If Not form.Visible Then Continue For
+                                       If Not form.Visible OrElse Not answered.Add(form) Then Continue For
                                        Shown.Add(form.Text & ": " & String.Join(" | ", AllControls(form).Select(Function(c) c.Text)))
                                        Dim button As Button = AllControls(form).OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = buttonText)
                                        If button IsNot Nothing Then button.PerformClick() Else form.Close()
@@ -107,10 +117,15 @@ Public MustInherit Class Host
     End Sub
 
     Private Shared Function AllControls(parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)).Concat(If(TypeOf c Is TreeView, AllNodes(DirectCast(c, TreeView).Nodes), {})))
+    End Function
+
+    Private Shared Function AllNodes(nodes As TreeNodeCollection) As IEnumerable(Of Control)
+        Return nodes.Cast(Of TreeNode)().SelectMany(Function(n) {New Label With {.Text = n.Text}}.Concat(AllNodes(n.Nodes)))
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Run("ExitEventHandler")
         Environment.SetEnvironmentVariable("XPlmRootDir", Nothing)
         Try
             Directory.Delete(Root, True)

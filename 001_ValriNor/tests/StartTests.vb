@@ -34,6 +34,7 @@ Public Class StartTests
     Public Sub Start_writes_the_connect_id_and_the_working_directory_and_exit_removes_it()
         Environment.SetEnvironmentVariable("xPlmWork", Models)
         Try
+            Run("ExitEventHandler")
             Run("StartEventHandler")
         Finally
             Environment.SetEnvironmentVariable("xPlmWork", Nothing)
