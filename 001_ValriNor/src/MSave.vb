@@ -50,6 +50,7 @@ Public Module MSave
 
             log(g_LogLevel_BugTracing, "adding of files was executed")
 
+            _UpdateReferences(documentList)
             log(g_LogLevel_BugTracing, "updating of references was executed")
 
             save = True

@@ -12,7 +12,9 @@ Public MustInherit Class Host
     Implements IDisposable
 
     Protected ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "valrinor-" & Guid.NewGuid().ToString("N"))
-    Protected ReadOnly Models As String = Path.Combine(Root, "models")
+    ''' <summary>The vault (PDMPVaultDir); the add-in keeps its vault views for the whole process.</summary>
+    Protected Shared ReadOnly VaultDir As String = Path.Combine(Path.GetTempPath(), "valrinor-tests-vault")
+    Protected ReadOnly Models As String = Path.Combine(VaultDir, "proj")
     Protected ReadOnly Engine As Object
     Protected Shared ReadOnly PidFile As String = Path.Combine(Path.GetTempPath(), "valrinor-tests-connect.pid")
     Protected Shared ReadOnly LogFile As String = Path.Combine(Path.GetTempPath(), "valrinor-tests.log")
@@ -24,7 +26,10 @@ Public MustInherit Class Host
     End Sub
 
     Protected Sub New()
+        If Directory.Exists(VaultDir) Then Directory.Delete(VaultDir, True)
         Directory.CreateDirectory(Models)
+        Directory.CreateDirectory(Root)
+        Environment.SetEnvironmentVariable("PDMPVaultDir", VaultDir)
         Dim config As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "config")
         For Each file As String In Directory.GetFiles(config)
             IO.File.Copy(file, Path.Combine(Root, Path.GetFileName(file)))
@@ -97,14 +102,21 @@ Public MustInherit Class Host
     ''' clicking its button with the given text (or closed when there is none).
     ''' </summary>
     Protected Sub Answering(buttonText As String, action As Action)
+        Answering(Sub(form)
+                      Dim button As Button = AllControls(form).OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = buttonText)
+                      If button IsNot Nothing Then button.PerformClick() Else form.Close()
+                  End Sub, action)
+    End Sub
+
+    ''' <summary>While action runs, each modal form that opens is recorded in Shown and handed to answer.</summary>
+    Protected Sub Answering(answer As Action(Of Form), action As Action)
         Dim timer As New Timer With {.Interval = 50}
         Dim answered As New HashSet(Of Form)
         AddHandler timer.Tick, Sub()
                                    For Each form As Form In Application.OpenForms.Cast(Of Form)().ToList()
                                        If Not form.Visible OrElse Not answered.Add(form) Then Continue For
                                        Shown.Add(form.Text & ": " & String.Join(" | ", AllControls(form).Select(Function(c) c.Text)))
-                                       Dim button As Button = AllControls(form).OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = buttonText)
-                                       If button IsNot Nothing Then button.PerformClick() Else form.Close()
+                                       answer(form)
                                    Next
                                End Sub
         timer.Start()
@@ -116,7 +128,7 @@ Public MustInherit Class Host
         End Try
     End Sub
 
-    Private Shared Function AllControls(parent As Control) As IEnumerable(Of Control)
+    Protected Shared Function AllControls(parent As Control) As IEnumerable(Of Control)
         Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)).Concat(If(TypeOf c Is TreeView, AllNodes(DirectCast(c, TreeView).Nodes), {})))
     End Function
 

@@ -1,0 +1,119 @@
+Imports System.Windows.Forms
+Imports System.Xml.Linq
+Imports XPlmCreoParametricConnector
+
+''' <summary>The vault jobs on the active model: connect, check in, check out, undo, versions, state.</summary>
+Public Class VaultTests
+    Inherits Host
+
+    Private ReadOnly Cad As New CCreoParametric
+
+    ''' <summary>The vault's record of the file: its fields by name.</summary>
+    Private Function Record(modelFullName As String) As Dictionary(Of String, String)
+        Dim state As XElement = XElement.Load(Path.Combine(VaultDir, ".vault", "state.xml"))
+        Dim row As XElement = state.Descendants("Row").FirstOrDefault(Function(r) r.Elements("Field").Any(Function(f) CStr(f.Attribute("Name")) = "ModelFullName" AndAlso CStr(f.Attribute("Value")) = modelFullName))
+        If row Is Nothing Then Return Nothing
+        Return row.Elements("Field").ToDictionary(Function(f) CStr(f.Attribute("Name")), Function(f) CStr(f.Attribute("Value")))
+    End Function
+
+    Private Function CheckedInFrame() As String
+        Model("bolt.prt", "DESCRIPTION=Bolt")
+        Dim frame As String = Model("frame.asm", "DESCRIPTION=Frame", "bolt.prt")
+        Cad.Open(frame)
+        Run("pdmpCheckin")
+        Return frame
+    End Function
+
+    <Fact>
+    Public Sub Connect_moves_the_working_directory_into_the_vault_and_disconnect_ends_the_session()
+        Run("disconnect")
+        Cad.SetWorkingDirectory(Root)
+        Run("connect")
+        Assert.Equal(VaultDir, Cad.GetWorkingDirectory())
+        Assert.Equal(VaultDir, MGlobal.LocalVaultDir)
+        Run("disconnect")
+        Assert.Equal("", MGlobal.LocalVaultDir)
+        Assert.Equal("", MGlobal.CurrentUser)
+    End Sub
+
+    <Fact>
+    Public Sub Checkin_adds_the_new_files_and_checks_in_the_active_model()
+        Dim frame As String = CheckedInFrame()
+
+        Dim frameRecord As Dictionary(Of String, String) = Record(frame)
+        Assert.Equal("1", frameRecord("Version"))
+        Assert.Equal("", frameRecord("mbsLockUser"))
+        Assert.True(File.Exists(Path.Combine(VaultDir, ".vault", frameRecord("FileID") & ".1")))
+        Assert.NotNull(Record(Path.Combine(Models, "bolt.prt")))
+        Assert.Equal({"bolt.prt", "frame.asm"}, Directory.GetFiles(Models).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+    End Sub
+
+    <Fact>
+    Public Sub A_model_outside_the_vault_is_not_checked_in()
+        Directory.CreateDirectory(Path.Combine(Root, "outside"))
+        Dim outside As String = Path.Combine(Root, "outside", "part.prt")
+        File.WriteAllText(outside, "param DESCRIPTION=Outside")
+        Cad.Open(outside)
+
+        Run("pdmpCheckin")
+
+        Assert.False(File.Exists(Path.Combine(VaultDir, ".vault", "state.xml")) AndAlso Record(outside) IsNot Nothing)
+    End Sub
+
+    <Fact>
+    Public Sub Checkout_locks_the_file_for_this_session_and_undo_restores_the_checked_in_version()
+        Dim frame As String = CheckedInFrame()
+        Dim checkedIn As String = File.ReadAllText(frame)
+
+        Run("pdmpCheckout")
+        Assert.Equal(Environment.UserName, Record(frame)("mbsLockUser"))
+        Assert.Equal(VaultDir, Record(frame)("mbsLockPath"))
+
+        File.AppendAllText(frame, "param CHANGED=1" & Environment.NewLine)
+        Run("pdmpUndoCheckout")
+        Assert.Equal("", Record(frame)("mbsLockUser"))
+        Assert.Equal(checkedIn, File.ReadAllText(frame))
+    End Sub
+
+    <Fact>
+    Public Sub Get_latest_version_writes_the_vault_version_over_a_changed_file()
+        Dim frame As String = CheckedInFrame()
+        Dim checkedIn As String = File.ReadAllText(frame)
+        File.WriteAllText(frame, "param DESCRIPTION=Changed")
+
+        Run("pdmpGetLatestVersion")
+
+        Assert.Equal(checkedIn, File.ReadAllText(frame))
+    End Sub
+
+    <Fact>
+    Public Sub Get_version_writes_the_version_chosen_in_the_history()
+        Dim frame As String = CheckedInFrame()
+        Dim first As String = File.ReadAllText(frame)
+        Run("pdmpCheckout")
+        Cad.SetProperty(frame, "DESCRIPTION", "Frame 2", 0)
+        Run("pdmpCheckin")
+        Assert.Equal("2", Record(frame)("Version"))
+
+        Answering(Sub(form)
+                      AllControls(form).OfType(Of ListBox)().Single().SelectedItem = "1"
+                      form.AcceptButton.PerformClick()
+                  End Sub, Sub() Run("pdmpGetVersion"))
+
+        Assert.StartsWith("History of frame.asm: ", Shown.Single())
+        Assert.Equal(first, File.ReadAllText(frame))
+    End Sub
+
+    <Fact>
+    Public Sub Change_state_offers_a_check_in_first_and_moves_the_file_on()
+        Dim frame As String = CheckedInFrame()
+        Run("pdmpCheckout")
+        MGlobal.errorHandlerType = 0
+
+        Answering("Yes", Sub() Run("pdmpChangeState"))
+
+        Assert.Equal("", Record(frame)("mbsLockUser"))
+        Assert.Equal("2", Record(frame)("Version"))
+        Assert.Equal(PDMPConnector.CPDMPConnector.States(1), Record(frame)("State"))
+    End Sub
+End Class
