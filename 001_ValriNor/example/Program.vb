@@ -22,6 +22,7 @@ Module Program
                 If rows Is Nothing Then
                     rows = New CTable With {.Name = "EdmCmdDataCollection"}
                     pInput.ParameterList.FieldCollection.AddField("EdmCmdDataCollection", rows)
+                    pInput.ParameterList.TableCollection.Add(rows)
                 End If
                 Dim row As New CFieldCollection
                 For Each pair As String In args(i + 1).Split(";"c)

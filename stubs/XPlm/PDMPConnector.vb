@@ -37,6 +37,18 @@ Namespace PDMPConnector
             Else
                 m_State = New CParameterList
                 m_State.TableCollection.Add(New CTable With {.Name = "Files"})
+                ' The data card of every file type: variable, its id and the CAD parameter it maps.
+                Dim card As New CTable With {.Name = "DataCard"}
+                For Each variable As String() In {New String() {"1", "Description", "DESCRIPTION"}, New String() {"2", "Number", "PART_NUMBER"}}
+                    Dim row As New CFieldCollection
+                    row.AddField("Extension", "*")
+                    row.AddField("VariableID", variable(0))
+                    row.AddField("Variable", variable(1))
+                    row.AddField("BlockName", "CustomProperties")
+                    row.AddField("AttributeName", variable(2))
+                    card.FieldCollectionTable.Add(row)
+                Next
+                m_State.TableCollection.Add(card)
             End If
 
             Dim response As New CXPlmDocument With {.ParameterList = New CParameterList}
@@ -55,6 +67,22 @@ Namespace PDMPConnector
                     fc.AddField("ModelFullName", Choose("Open", Files.Cast(Of IFieldCollection)().Select(Function(f) f.getItemByName2("ModelFullName"))))
                 Case "browseFolder"
                     fc.AddField("TargetPath", request.ParameterList.FieldCollection.getItemByName2("DefaultFolder"))
+                Case "getDataCardVariables"
+                    Dim fileRequest As IFieldCollection = request.Children(1).ParameterList.FieldCollection
+                    Dim name As String = fileRequest.getItemByName2("ModelFullName")
+                    Dim variables As New CTable With {.Name = String.Format("DataCard_{0}|{1}", name.Substring(0, Math.Max(0, name.LastIndexOfAny({"\"c, "/"c}))).ToLower(), fileRequest.getItemByName2("FileExtension").ToLower())}
+                    For Each row As IFieldCollection In DataCard(name)
+                        Dim variable As New CFieldCollection
+                        variable.AddField("VariableID", row.getItemByName2("VariableID"))
+                        variables.FieldCollectionTable.Add(variable)
+                        Dim attributes As New CTable With {.Name = "VariableAttributes_" & row.getItemByName2("VariableID")}
+                        Dim attribute As New CFieldCollection
+                        attribute.AddField("BlockName", row.getItemByName2("BlockName"))
+                        attribute.AddField("AttributeName", row.getItemByName2("AttributeName"))
+                        attributes.FieldCollectionTable.Add(attribute)
+                        response.ParameterList.TableCollection.Add(attributes)
+                    Next
+                    response.ParameterList.TableCollection.Add(variables)
                 Case "disconnect", "showSearchTool"
                 Case Else
                     response.Children = New CXPlmDocumentCollection
@@ -71,6 +99,21 @@ Namespace PDMPConnector
         Private Function FindFile(modelFullName As String) As IFieldCollection
             Return Files.Cast(Of IFieldCollection)().FirstOrDefault(Function(f) String.Equals(f.getItemByName2("ModelFullName"), modelFullName, StringComparison.OrdinalIgnoreCase))
         End Function
+
+        ''' <summary>The data-card rows that apply to the file's extension.</summary>
+        Private Function DataCard(modelFullName As String) As IEnumerable(Of IFieldCollection)
+            Return m_State.getTable("DataCard").FieldCollectionTable.Cast(Of IFieldCollection)().Where(Function(r) r.getItemByName2("Extension") = "*" OrElse String.Equals("." & r.getItemByName2("Extension"), Path.GetExtension(modelFullName), StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        ''' <summary>Reads the data-card variables of the file from the parameters of the model file.</summary>
+        Private Sub ReadVariables(file As IFieldCollection, modelFullName As String)
+            Dim parameters As String() = IO.File.ReadAllLines(modelFullName)
+            For Each row As IFieldCollection In DataCard(modelFullName)
+                Dim line As String = parameters.FirstOrDefault(Function(l) l.StartsWith("param " & row.getItemByName2("AttributeName") & "=", StringComparison.OrdinalIgnoreCase))
+                file.RemoveByName(row.getItemByName2("Variable"))
+                file.AddField(row.getItemByName2("Variable"), If(line Is Nothing, "", line.Substring(line.IndexOf("="c) + 1)))
+            Next
+        End Sub
 
         Private Function VersionFile(file As IFieldCollection, version As String) As String
             Return Path.Combine(m_Root, ".vault", file.getItemByName2("FileID") & "." & version)
@@ -109,6 +152,7 @@ Namespace PDMPConnector
                         file.AddField("mbsLockPath", "")
                         file.AddField("State", States(0))
                         SetLock(file, True)
+                        ReadVariables(file, name)
                         Files.Add(file)
                     End If
                 Case "checkinFile"
@@ -117,6 +161,7 @@ Namespace PDMPConnector
                         IO.File.Copy(name, VersionFile(file, version), True)
                         file.getItemByName("Version").Value = version
                         SetLock(file, False)
+                        ReadVariables(file, name)
                     End If
                 Case "checkoutFile"
                     Dim failed As New CTable With {.Name = "Egflf_GetFailed"}
