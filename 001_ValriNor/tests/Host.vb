@@ -129,7 +129,7 @@ Public MustInherit Class Host
     End Sub
 
     Protected Shared Function AllControls(parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)).Concat(If(TypeOf c Is TreeView, AllNodes(DirectCast(c, TreeView).Nodes), {})))
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)).Concat(If(TypeOf c Is TreeView, AllNodes(DirectCast(c, TreeView).Nodes), {})).Concat(If(TypeOf c Is ListBox, DirectCast(c, ListBox).Items.Cast(Of Object)().Select(Function(i) New Label With {.Text = i.ToString()}), {})))
     End Function
 
     Private Shared Function AllNodes(nodes As TreeNodeCollection) As IEnumerable(Of Control)

@@ -24,8 +24,10 @@ Namespace XPlmComConnector
             If Not Directory.Exists(GetRootDir()) Then Throw New DirectoryNotFoundException("XPlmRootDir is not set to an existing folder")
         End Sub
 
+        ''' <summary>The property with its %VARIABLES% expanded; Nothing when it is not set.</summary>
         Public Function GetProperty(key As String) As String Implements IXPlmUtilities.GetProperty
-            Return ReadValue("properties.xml", key)
+            Dim value As String = ReadValue("properties.xml", key)
+            Return If(value Is Nothing, Nothing, Environment.ExpandEnvironmentVariables(value))
         End Function
 
         Public Function GetMessage(key As String) As String
@@ -110,7 +112,7 @@ Namespace XPlmComConnector
         ''' <summary>Starts the program of the command line with the rest as its arguments.</summary>
         Public Sub Exec(commandLine As String, mode As Integer)
             Dim parts As String() = commandLine.Trim().Split({" "c}, 2)
-            Process.Start(parts(0), If(parts.Length > 1, parts(1), ""))
+            Process.Start(New ProcessStartInfo(parts(0), If(parts.Length > 1, parts(1), "")) With {.UseShellExecute = False})
         End Sub
 
         ''' <summary>Creates the script engine named by its ProgId or full name and calls the method by name.</summary>
