@@ -89,7 +89,7 @@ Public Class CardTests
     <Fact>
     Public Sub Explorer_and_search_tool_are_started_with_the_file_and_the_vault()
         Dim bolt As String = CheckedIn("bolt.prt", "DESCRIPTION=Bolt")
-        Dim tools As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "tools"))
+        Dim tools As String = Path.Combine(Stubs, "tools")
         Environment.SetEnvironmentVariable("PATH", tools & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
         SetProperty("PDMPPathToSearchTool", Path.Combine(tools, "search"))
         File.Delete(ToolLog)

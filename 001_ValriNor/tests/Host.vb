@@ -16,6 +16,7 @@ Public MustInherit Class Host
     Protected Shared ReadOnly VaultDir As String = Path.Combine(Path.GetTempPath(), "valrinor-tests-vault")
     Protected ReadOnly Models As String = Path.Combine(VaultDir, "proj")
     Protected ReadOnly Engine As Object
+    Protected Shared ReadOnly Stubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs"))
     Protected Shared ReadOnly PidFile As String = Path.Combine(Path.GetTempPath(), "valrinor-tests-connect.pid")
     Protected Shared ReadOnly LogFile As String = Path.Combine(Path.GetTempPath(), "valrinor-tests.log")
     ''' <summary>Text of every form a test answered, in order.</summary>
@@ -46,6 +47,11 @@ Public MustInherit Class Host
         CCreoParametric.ActiveModel = ""
         MGlobal.errorMessage = ""
         MGlobal.errorHandlerType = 1
+        ' The CAD installation names its reload helper in the registry; the helper is the stand-in.
+        Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Tellenix Systemes SolidWorks Corp\mcp").SetValue("VERSION", "9")
+        Dim helper As String = Path.Combine(Root, "start_9-async.bat")
+        File.Copy(Path.Combine(Stubs, "tools", "start-async"), helper)
+        Process.Start("chmod", "+x " & helper).WaitForExit()
         Engine = XPlmComConnector.CXPlmUtilities.CreateScriptEngine("ValriNor.CScriptEngine")
         Run("StartEventHandler")
     End Sub

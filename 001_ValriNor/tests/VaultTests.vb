@@ -70,9 +70,19 @@ Public Class VaultTests
         Assert.Equal(VaultDir, Record(frame)("mbsLockPath"))
 
         File.AppendAllText(frame, "param CHANGED=1" & Environment.NewLine)
+        Cad.SetProperty(frame, "DESCRIPTION", "Changed", 0)
         Run("pdmpUndoCheckout")
         Assert.Equal("", Record(frame)("mbsLockUser"))
         Assert.Equal(checkedIn, File.ReadAllText(frame))
+
+        ' The CAD's reload helper runs on its own; the model in the CAD is read again from disk.
+        Dim options As New CTraverseOptions With {.Filter = New CFieldCollection}
+        options.Filter.AddField("CustomPropertiesFilter", "DESCRIPTION")
+        For attempt As Integer = 1 To 50
+            If Cad.GetDocument(frame, options).ParameterList.FieldCollection.getItemByName2("DESCRIPTION") = "Frame" Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal("Frame", Cad.GetDocument(frame, options).ParameterList.FieldCollection.getItemByName2("DESCRIPTION"))
     End Sub
 
     <Fact>
@@ -102,6 +112,47 @@ Public Class VaultTests
 
         Assert.StartsWith("History of frame.asm: ", Shown.Single())
         Assert.Equal(first, File.ReadAllText(frame))
+    End Sub
+
+    <Fact>
+    Public Sub PostSave_adds_a_new_file_and_PostCopyAll_adds_the_copy()
+        Dim bolt As String = Model("bolt.prt", "DESCRIPTION=Bolt")
+        Run("PostSaveHandler", Input("ModelFullName=" & bolt))
+        Assert.NotNull(Record(bolt))
+
+        Dim copy As String = Model("bolt_copy.prt", "DESCRIPTION=Bolt")
+        Run("PostCopyAllHandler", Input("OrigModelFullName=" & bolt, "DestModelName=bolt_copy.prt"))
+        Assert.NotNull(Record(copy))
+    End Sub
+
+    Private Sub VaultEvent(ParamArray fields As String())
+        Dim rows As New CTable With {.Name = "EdmCmdDataCollection"}
+        rows.FieldCollectionTable.Add(Input(fields).ParameterList.FieldCollection)
+        Dim pInput As IParameterList = New CParameterList
+        pInput.FieldCollection.AddField("Vault", Path.GetFileName(VaultDir))
+        pInput.TableCollection.Add(rows)
+        CallByName(Engine, "exProcToInProc", CallType.Method, pInput, New CParameterList)
+    End Sub
+
+    <Fact>
+    Public Sub A_CAD_version_file_added_in_the_vault_is_added_as_the_plain_file()
+        Dim versionFile As String = Model("gear.prt.3", "DESCRIPTION=Gear")
+
+        VaultEvent("meCmdType=12", "mbsStrData1=" & versionFile, "mbsStrData2=" & versionFile)
+
+        Dim gear As String = Path.Combine(Models, "gear.prt")
+        Assert.NotNull(Record(gear))
+        Assert.Equal("param DESCRIPTION=Gear", File.ReadAllText(gear).Trim())
+    End Sub
+
+    <Fact>
+    Public Sub Renaming_a_file_that_an_assembly_uses_is_refused_outside_the_CAD()
+        Dim bolt As String = CheckedInFrame().Replace("frame.asm", "bolt.prt")
+        Dim boltRecord As Dictionary(Of String, String) = Record(bolt)
+
+        VaultEvent("meCmdType=15", "mbsStrData1=" & bolt, "mbsStrData2=" & Path.Combine(Models, "nut.prt"), "mlObjectID1=" & boltRecord("FileID"), "mlObjectID2=" & boltRecord("FolderID"))
+
+        Assert.Equal(New XPlmComConnector.CXPlmComApplication().GetMessage("PDMP0113"), MGlobal.errorMessage)
     End Sub
 
     <Fact>

@@ -88,7 +88,7 @@ Namespace PDMPConnector
                     response.Children = New CXPlmDocumentCollection
                     For Each child As IXPlmDocument In If(request.Children, New CXPlmDocumentCollection)
                         Dim childAnswer As New CXPlmDocument With {.ParameterList = New CParameterList}
-                        Answer(child.ParameterList.FieldCollection, childAnswer)
+                        Answer(child.ParameterList.FieldCollection, childAnswer, request.ParameterList.FieldCollection.getItemByName2("Transaction"))
                         response.Children.Add(childAnswer)
                     Next
             End Select
@@ -129,15 +129,24 @@ Namespace PDMPConnector
             file.getItemByName("mbsLockPath").Value = If(locked, m_Root, "")
         End Sub
 
-        ''' <summary>The file's row, or Nothing for a file outside the vault or not yet added.</summary>
-        Private Sub Answer(request As IFieldCollection, response As CXPlmDocument)
+        ''' <summary>Answers one request child: the transaction's work on the file, then the file's row.</summary>
+        Private Sub Answer(request As IFieldCollection, response As CXPlmDocument, headTransaction As String)
             Dim fc As IFieldCollection = response.ParameterList.FieldCollection
             Dim name As String = request.getItemByName2("ModelFullName")
+            Dim transaction As String = request.getItemByName2("Transaction")
+            ' A child that was not mapped names no transaction: it is the file of the head's one.
+            If transaction = "" Then transaction = headTransaction.TrimEnd("s"c)
+            ' A file added under a new name is put there first, as the vault copies it in.
+            If transaction = "addFile" AndAlso request.getItemByName2("NewName") <> "" Then
+                Dim target As String = Path.Combine(request.getItemByName2("TargetPath"), request.getItemByName2("NewName"))
+                If Not String.Equals(target, name, StringComparison.OrdinalIgnoreCase) AndAlso IO.File.Exists(name) Then IO.File.Copy(name, target, True)
+                name = target
+            End If
             Dim file As IFieldCollection = FindFile(name)
             If file Is Nothing AndAlso request.getItemByName2("FileID") <> "" Then
                 file = Files.Cast(Of IFieldCollection)().FirstOrDefault(Function(f) f.getItemByName2("FileID") = request.getItemByName2("FileID"))
             End If
-            Select Case request.getItemByName2("Transaction")
+            Select Case transaction
                 Case "addFile"
                     fc.AddField("SourceFullName", name)
                     If file Is Nothing AndAlso name.StartsWith(m_Root, StringComparison.OrdinalIgnoreCase) AndAlso IO.File.Exists(name) Then

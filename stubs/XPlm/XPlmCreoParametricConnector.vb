@@ -4,7 +4,8 @@
 '   param NAME=VALUE    a model parameter
 '   ref PATH            a referenced model (child), PATH relative to the model's folder
 ' Open/Load read a model into the session, Save writes the session's model as the numbered copy
-' NAME.EXT.N (the CAD's own versioning), never over the model itself.
+' NAME.EXT.N (the CAD's own versioning), never over the model itself. The CAD's reload helper
+' (stubs/tools/start-async) asks for a model to be read again through $TMPDIR/<session>.reload.
 Imports System.IO
 Imports XPlmComDataTypes
 
@@ -40,8 +41,27 @@ Namespace XPlmCreoParametricConnector
         Public Shared LastBrowserUrl As String = ""
 
         Private Shared Function Find(modelFullName As String) As Model
+            ReloadRequested()
             Return Models.Find(Function(m) String.Equals(m.FullName, modelFullName, StringComparison.OrdinalIgnoreCase))
         End Function
+
+        ''' <summary>
+        ''' Carries out the reloads that the CAD's reload helper asked for (pairs of lines: the model
+        ''' to read again from disk, the model to erase).
+        ''' </summary>
+        Private Shared Sub ReloadRequested()
+            Dim requests As String = Path.Combine(Path.GetTempPath(), New CCreoParametric().GetProEngineerConnectId() & ".reload")
+            If Not File.Exists(requests) Then Exit Sub
+            Dim lines As String() = File.ReadAllLines(requests)
+            File.Delete(requests)
+            For i As Integer = 0 To lines.Length - 2 Step 2
+                Dim toLoad As String = lines(i)
+                Dim toErase As String = lines(i + 1)
+                Dim loaded As Model = Models.Find(Function(m) String.Equals(m.FullName, toLoad, StringComparison.OrdinalIgnoreCase))
+                Models.RemoveAll(Function(m) m Is loaded OrElse (Not m.Displayed AndAlso String.Equals(m.FullName, toErase, StringComparison.OrdinalIgnoreCase)))
+                If loaded IsNot Nothing Then Retrieve(toLoad).Displayed = loaded.Displayed
+            Next
+        End Sub
 
         ''' <summary>The model from the session, read from its file when it is not there yet.</summary>
         Private Shared Function Retrieve(modelFullName As String) As Model
