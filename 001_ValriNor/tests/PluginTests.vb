@@ -61,6 +61,24 @@ Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub Configuration_queries_report_the_generic_and_the_references_of_the_model()
+        Dim bolt As String = Model("bolt.prt", "DESCRIPTION=Bolt")
+        Dim frame As String = Model("frame.asm", "DESCRIPTION=Frame", "bolt.prt")
+        SetProperty("CreoParametricPDMPDisplayGenericTabInDataCard", "Always")
+
+        Dim names As IStructure = Run("GetConfigurations", Input("ModelFullName=" & frame)).ParameterList.getStructure("ModelConfigurationNames")
+        Assert.Equal("generic", names.FieldCollection.getItemByName2("generic"))
+        Assert.Equal(1, names.FieldCollection.Count)
+
+        Dim active As IXPlmDocument = Run("GetActiveConfiguration", Input("ModelFullName=" & frame))
+        Assert.Equal("generic", active.ParameterList.FieldCollection.getItemByName2("ModelActiveConfiguration"))
+
+        Dim info As IXPlmDocument = Run("GetRefConfigInfo", Input("ModelFullName=" & frame)).Children(1)
+        Assert.Equal(frame, info.ParameterList.FieldCollection.getItemByName2("ModelFullName"))
+        Assert.Equal(bolt, info.Children(1).ParameterList.FieldCollection.getItemByName2("ModelFullName"))
+    End Sub
+
+    <Fact>
     Public Sub CallBackNotify_runs_nothing_without_a_method_and_reports_an_unknown_one()
         Run("ProeEvent_CallBackNotify", Input("CALLBACKINPUTMETHOD="))
         Assert.Equal("", MGlobal.errorMessage)
