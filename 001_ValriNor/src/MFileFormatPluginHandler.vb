@@ -171,7 +171,7 @@ Module MFileFormatPluginHandler
     ''' </summary>
     ''' <param name="pInput"></param>
     ''' <param name="pOutput"></param>
-    Sub GetConfigurations(ByVal pInput As CXPlmDocument, pOutput As CXPlmDocument)
+    Sub GetConfigurations(ByVal pInput As CXPlmDocument, ByRef pOutput As CXPlmDocument)
         ' The caller's handler type is saved here and restored in Finally, so the temporary
         ' setting never outlives this call.
         Dim errHandler As Long = errorHandlerType
@@ -313,7 +313,7 @@ Module MFileFormatPluginHandler
         End Try
     End Sub
 
-    Public Sub GetActiveConfiguration(ByVal pInput As CXPlmDocument, pOutput As CXPlmDocument)
+    Public Sub GetActiveConfiguration(ByVal pInput As CXPlmDocument, ByRef pOutput As CXPlmDocument)
         Dim errHandler As Long = errorHandlerType
         Try
             logStart(2)
