@@ -44,6 +44,7 @@ Public MustInherit Class Host
         SetProperty("PDMPLogFile", LogFile)
         CCreoParametric.Models.Clear()
         CCreoParametric.SelectedModels.Clear()
+        CCreoParametric.Renamed.Clear()
         CCreoParametric.ActiveModel = ""
         MGlobal.errorMessage = ""
         MGlobal.errorHandlerType = 1

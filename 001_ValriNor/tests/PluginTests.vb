@@ -79,6 +79,20 @@ Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub RefSetPath_points_the_assembly_at_the_file_renamed_in_the_vault()
+        Dim frame As String = Model("frame.asm", "DESCRIPTION=Frame", "bolt.prt")
+        Dim nut As String = Model("nut.prt", "DESCRIPTION=Bolt")
+        Dim change As CXPlmDocument = Input("ModelFullName=" & frame)
+        change.Children = New CXPlmDocumentCollection
+        change.Children.Add(Input("mpbRefId=" & Path.Combine(Models, "bolt.prt"), "mbsPath=" & nut))
+
+        Run("RefSetPath", change)
+
+        Assert.Contains("ref " & nut, File.ReadAllText(frame))
+        Assert.False(File.Exists(Path.Combine(Models, "bolt.prt")))
+    End Sub
+
+    <Fact>
     Public Sub CallBackNotify_runs_nothing_without_a_method_and_reports_an_unknown_one()
         Run("ProeEvent_CallBackNotify", Input("CALLBACKINPUTMETHOD="))
         Assert.Equal("", MGlobal.errorMessage)

@@ -39,6 +39,8 @@ Namespace XPlmCreoParametricConnector
         Public Shared ReadOnly SelectedModels As New List(Of String)
         Public Shared WorkingDirectory As String = ""
         Public Shared LastBrowserUrl As String = ""
+        ''' <summary>Models renamed in the session: a model read later finds them under the new name.</summary>
+        Public Shared ReadOnly Renamed As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
         Private Shared Function Find(modelFullName As String) As Model
             ReloadRequested()
@@ -74,7 +76,8 @@ Namespace XPlmCreoParametricConnector
                     Dim text As String = line.Substring(6)
                     model.Parameters.Add(New KeyValuePair(Of String, String)(text.Substring(0, text.IndexOf("="c)).Trim(), text.Substring(text.IndexOf("="c) + 1).Trim()))
                 ElseIf line.StartsWith("ref ") Then
-                    model.References.Add(Path.GetFullPath(Path.Combine(Path.GetDirectoryName(modelFullName), line.Substring(4).Trim())))
+                    Dim reference As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(modelFullName), line.Substring(4).Trim()))
+                    model.References.Add(If(Renamed.ContainsKey(reference), Renamed(reference), reference))
                 End If
             Next
             Models.Add(model)
@@ -225,6 +228,7 @@ Namespace XPlmCreoParametricConnector
                 other.References = other.References.ConvertAll(Function(r) If(String.Equals(r, model.FullName, StringComparison.OrdinalIgnoreCase), toFullName, r))
             Next
             If String.Equals(ActiveModel, model.FullName, StringComparison.OrdinalIgnoreCase) Then ActiveModel = toFullName
+            Renamed(model.FullName) = toFullName
             model.FullName = toFullName
         End Sub
 
