@@ -107,11 +107,11 @@ Namespace PDMPConnector
 
         ''' <summary>Reads the data-card variables of the file from the parameters of the model file.</summary>
         Private Sub ReadVariables(file As IFieldCollection, modelFullName As String)
-            Dim parameters As String() = IO.File.ReadAllLines(modelFullName)
+            Dim parameters = XPlmCreoParametricConnector.CCreoParametric.ReadModelFile(modelFullName).Parameters
             For Each row As IFieldCollection In DataCard(modelFullName)
-                Dim line As String = parameters.FirstOrDefault(Function(l) l.StartsWith("param " & row.getItemByName2("AttributeName") & "=", StringComparison.OrdinalIgnoreCase))
+                Dim attribute As String = row.getItemByName2("AttributeName")
                 file.RemoveByName(row.getItemByName2("Variable"))
-                file.AddField(row.getItemByName2("Variable"), If(line Is Nothing, "", line.Substring(line.IndexOf("="c) + 1)))
+                file.AddField(row.getItemByName2("Variable"), If(parameters.Find(Function(p) String.Equals(p.Key, attribute, StringComparison.OrdinalIgnoreCase)).Value, ""))
             Next
         End Sub
 
@@ -259,7 +259,7 @@ Namespace PDMPConnector
                     response.Children = New CXPlmDocumentCollection
                     For Each parent As IFieldCollection In Files
                         Dim parentName As String = parent.getItemByName2("ModelFullName")
-                        If Not IO.File.Exists(parentName) OrElse Not IO.File.ReadAllLines(parentName).Any(Function(l) l.StartsWith("ref ") AndAlso String.Equals(Path.GetFullPath(Path.Combine(Path.GetDirectoryName(parentName), l.Substring(4).Trim())), name, StringComparison.OrdinalIgnoreCase)) Then Continue For
+                        If Not IO.File.Exists(parentName) OrElse Not XPlmCreoParametricConnector.CCreoParametric.ReadModelFile(parentName).References.Any(Function(r) String.Equals(r, name, StringComparison.OrdinalIgnoreCase)) Then Continue For
                         Dim used As New CFieldCollection
                         used.AddField("ModelFullName", parentName)
                         used.AddField("VersionLocal", parent.getItemByName2("Version"))

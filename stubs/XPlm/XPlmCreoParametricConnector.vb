@@ -70,17 +70,23 @@ Namespace XPlmCreoParametricConnector
             Dim model As Model = Find(modelFullName)
             If model IsNot Nothing Then Return model
             If Not File.Exists(modelFullName) Then Throw New FileNotFoundException("Model not found: " & modelFullName)
-            model = New Model With {.FullName = modelFullName}
+            model = ReadModelFile(modelFullName)
+            model.References = model.References.ConvertAll(Function(r) If(Renamed.ContainsKey(r), Renamed(r), r))
+            Models.Add(model)
+            Return model
+        End Function
+
+        ''' <summary>Reads a model file: its parameters and its references as full paths.</summary>
+        Public Shared Function ReadModelFile(modelFullName As String) As Model
+            Dim model As New Model With {.FullName = modelFullName}
             For Each line As String In File.ReadAllLines(modelFullName)
                 If line.StartsWith("param ") AndAlso line.Contains("=") Then
                     Dim text As String = line.Substring(6)
                     model.Parameters.Add(New KeyValuePair(Of String, String)(text.Substring(0, text.IndexOf("="c)).Trim(), text.Substring(text.IndexOf("="c) + 1).Trim()))
                 ElseIf line.StartsWith("ref ") Then
-                    Dim reference As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(modelFullName), line.Substring(4).Trim()))
-                    model.References.Add(If(Renamed.ContainsKey(reference), Renamed(reference), reference))
+                    model.References.Add(Path.GetFullPath(Path.Combine(Path.GetDirectoryName(modelFullName), line.Substring(4).Trim())))
                 End If
             Next
-            Models.Add(model)
             Return model
         End Function
 
