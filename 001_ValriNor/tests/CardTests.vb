@@ -46,12 +46,9 @@ Public Class CardTests
                             Run("pdmpUpdateTitleblock")
                         End Sub)
 
-        Dim options As New CTraverseOptions With {.Filter = New CFieldCollection}
-        options.Filter.AddField("CustomPropertiesFilter", "DESCRIPTION;REVISION;DRAWING_NUMBER")
-        Dim fields As IFieldCollection = Cad.GetDocument(bolt, options).ParameterList.FieldCollection
-        Assert.Equal("Bolt M8", fields.getItemByName2("DESCRIPTION"))
-        Assert.Equal("1", fields.getItemByName2("REVISION"))
-        Assert.Equal("B-1", fields.getItemByName2("DRAWING_NUMBER"))
+        Assert.Equal("Bolt M8", Parameter(bolt, "DESCRIPTION"))
+        Assert.Equal("1", Parameter(bolt, "REVISION"))
+        Assert.Equal("B-1", Parameter(bolt, "DRAWING_NUMBER"))
         Assert.Equal(2, Shown.Count)
         Assert.StartsWith(New XPlmComConnector.CXPlmComApplication().GetMessage("R0165"), Shown(0))
     End Sub

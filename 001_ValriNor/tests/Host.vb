@@ -84,6 +84,13 @@ Public MustInherit Class Host
         Return fullName
     End Function
 
+    ''' <summary>The value of a model parameter in the CAD session.</summary>
+    Protected Shared Function Parameter(modelFullName As String, name As String) As String
+        Dim options As New CTraverseOptions With {.Filter = New CFieldCollection}
+        options.Filter.AddField("CustomPropertiesFilter", name)
+        Return New XPlmCreoParametricConnector.CCreoParametric().GetDocument(modelFullName, options).ParameterList.FieldCollection.getItemByName2(name)
+    End Function
+
     Protected Shared Function Input(ParamArray fields As String()) As CXPlmDocument
         Dim doc As New CXPlmDocument With {.ParameterList = New CParameterList}
         For Each f As String In fields

@@ -44,9 +44,7 @@ Public Class PluginTests
         change.ParameterList.StructureCollection.Add(setData)
         Run("AttribSet", change)
 
-        Dim options As New CTraverseOptions With {.Filter = New CFieldCollection}
-        options.Filter.AddField("CustomPropertiesFilter", "DESCRIPTION")
-        Assert.Equal("Bolt M8", New CCreoParametric().GetDocument(bolt, options).ParameterList.FieldCollection.getItemByName2("DESCRIPTION"))
+        Assert.Equal("Bolt M8", Parameter(bolt, "DESCRIPTION"))
     End Sub
 
     <Fact>

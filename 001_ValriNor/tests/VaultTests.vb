@@ -76,13 +76,11 @@ Public Class VaultTests
         Assert.Equal(checkedIn, File.ReadAllText(frame))
 
         ' The CAD's reload helper runs on its own; the model in the CAD is read again from disk.
-        Dim options As New CTraverseOptions With {.Filter = New CFieldCollection}
-        options.Filter.AddField("CustomPropertiesFilter", "DESCRIPTION")
         For attempt As Integer = 1 To 50
-            If Cad.GetDocument(frame, options).ParameterList.FieldCollection.getItemByName2("DESCRIPTION") = "Frame" Then Exit For
+            If Parameter(frame, "DESCRIPTION") = "Frame" Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Assert.Equal("Frame", Cad.GetDocument(frame, options).ParameterList.FieldCollection.getItemByName2("DESCRIPTION"))
+        Assert.Equal("Frame", Parameter(frame, "DESCRIPTION"))
     End Sub
 
     <Fact>
