@@ -151,7 +151,7 @@ Namespace PDMPConnector
                     fc.AddField("SourceFullName", name)
                     If file Is Nothing AndAlso name.StartsWith(m_Root, StringComparison.OrdinalIgnoreCase) AndAlso IO.File.Exists(name) Then
                         file = New CFieldCollection
-                        file.AddField("FileID", (Files.Count + 1).ToString())
+                        file.AddField("FileID", (Files.Cast(Of IFieldCollection)().Select(Function(f) CInt(f.getItemByName2("FileID"))).DefaultIfEmpty(0).Max() + 1).ToString())
                         Dim sameFolder As IFieldCollection = Files.Cast(Of IFieldCollection)().FirstOrDefault(Function(f) Path.GetDirectoryName(f.getItemByName2("ModelFullName")) = Path.GetDirectoryName(name))
                         file.AddField("FolderID", If(sameFolder?.getItemByName2("FolderID"), (Files.Cast(Of IFieldCollection)().Select(Function(f) CInt(f.getItemByName2("FolderID"))).DefaultIfEmpty(0).Max() + 1).ToString()))
                         file.AddField("ModelFullName", name)
@@ -226,7 +226,9 @@ Namespace PDMPConnector
                     If file IsNot Nothing Then
                         Dim versions = Enumerable.Range(1, CInt(file.getItemByName2("Version"))).Reverse().Select(Function(v) v.ToString())
                         Dim chosen As String = Choose("History of " & Path.GetFileName(name), versions)
-                        If chosen <> "" Then fc.AddField("Version", chosen)
+                        ' A cancelled history answers no Version, not even the file's own.
+                        If chosen = "" Then Return
+                        fc.AddField("Version", chosen)
                     End If
                 Case "showFileCard"
                     If file IsNot Nothing Then Choose("Data card of " & Path.GetFileName(name), file.Cast(Of IField)().Where(Function(f) Not FileFields.Contains(f.Name)).Select(Function(f) f.Name & " = " & f.StringValue))
@@ -251,8 +253,12 @@ Namespace PDMPConnector
                         For Each other As IFieldCollection In Files
                             If other IsNot file Then rest.FieldCollectionTable.Add(other)
                         Next
+                        Dim kept As ITableCollection = m_State.TableCollection
                         m_State.TableCollection = New CTableCollection
                         m_State.TableCollection.Add(rest)
+                        For Each table As ITable In kept
+                            If table.Name <> "Files" Then m_State.TableCollection.Add(table)
+                        Next
                     End If
                 Case "getWhereUsedFromFile"
                     fc.AddField("ModelFullName", name)
