@@ -160,7 +160,9 @@ Namespace XPlmCreoParametricConnector
 
         ''' <summary>The model's fields; with a filter CustomPropertiesFilter, those parameters too.</summary>
         Public Function GetDocument(modelFullName As String, options As CTraverseOptions) As IXPlmDocument Implements ICreoParametric.GetDocument
-            Dim model As Model = Retrieve(modelFullName)
+            ' With the filter AddMissingFileAsPhantomDocument a missing file gives a document from its name alone.
+            Dim phantom As Boolean = options IsNot Nothing AndAlso options.Filter IsNot Nothing AndAlso options.Filter.getItemByName2("AddMissingFileAsPhantomDocument") = "true" AndAlso Find(modelFullName) Is Nothing AndAlso Not File.Exists(modelFullName)
+            Dim model As Model = If(phantom, New Model With {.FullName = modelFullName}, Retrieve(modelFullName))
             Dim fc As New CFieldCollection
             Dim folder As String = modelFullName.Substring(0, modelFullName.LastIndexOfAny({"\"c, "/"c}) + 1)
             Dim fileName As String = modelFullName.Substring(folder.Length)
@@ -188,17 +190,18 @@ Namespace XPlmCreoParametricConnector
         End Function
 
         Public Function TraverseModel(modelFullName As String, options As CTraverseOptions) As IXPlmDocument Implements ICreoParametric.TraverseModel
-            Return Traverse(modelFullName, options, 0)
+            Return Traverse(modelFullName, options, 1)
         End Function
 
         Public Function TraverseGeneric(modelFullName As String, options As CTraverseOptions) As IXPlmDocument
-            Return Traverse(modelFullName, options, 0)
+            Return Traverse(modelFullName, options, 1)
         End Function
 
         Private Function Traverse(modelFullName As String, options As CTraverseOptions, level As Integer) As IXPlmDocument
             Dim doc As IXPlmDocument = GetDocument(modelFullName, options)
             doc.ParameterList.FieldCollection.AddField("ModelLevel", level.ToString())
-            Dim references As List(Of String) = Retrieve(modelFullName).References
+            Dim model As Model = Find(modelFullName)
+            Dim references As List(Of String) = If(model Is Nothing, New List(Of String), model.References)
             If references.Count > 0 Then
                 doc.Children = New CXPlmDocumentCollection
                 For Each child As String In references
