@@ -213,10 +213,10 @@ Module MProperties
             logStart(8)
             Dim iStructure As IStructure
             iStructure = pStructureCollection.getItemByName("SOLIDWORKS PDM Properties")
-            ' Reports only when the structure holds two or more fields; otherwise the failure is
+            ' Reports when the structure holds one or more fields; otherwise the failure is
             ' only logged.
             If Not (iStructure Is Nothing) AndAlso Not (iStructure.FieldCollection Is Nothing) _
-                AndAlso iStructure.FieldCollection.Count > 1 Then
+                AndAlso iStructure.FieldCollection.Count > 0 Then
                     log(10, String.Format("Getting Creo Parametric Properties successfull. {0} Properties fetched", iStructure.FieldCollection.Count))
                     Dim msg As String = GetResourceText("0090", "PDMP") & Environment.NewLine
                     For Each field As IField In iStructure.FieldCollection
