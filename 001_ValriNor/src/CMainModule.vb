@@ -749,7 +749,7 @@ Public Class CMainModule
             Exit Sub
         Finally
             If isGlobalSet Then
-                xplmGlobalService.Properties.RemoveByName("InPostCopyAllHandler")
+                xplmGlobalService.Properties?.RemoveByName("InPostCopyAllHandler")
             Else
                 xplmGlobalService.Properties = Nothing
             End If
@@ -1560,6 +1560,7 @@ Public Class CMainModule
             Exit Sub
         Catch ex As Exception
             errorhandler(ex)
+            If errorHandlerType = 1 Then setErrorMessageToGlobalSource(errorMessage)
             Exit Sub
         Finally
             errorHandlerType = handlerType
