@@ -1,9 +1,11 @@
 ' Example host: plays the XPLM host for one call. It creates the script engine by its ProgId as
 ' the host does, calls StartEventHandler, opens the models named with --open in the CAD stand-in,
 ' calls METHOD with a pInput built from Field=Value arguments (each --row Field=Value;Field=Value
-' adds a row to the EdmCmdDataCollection table), prints pOutput and the global service's
-' ParameterList, then calls ExitEventHandler.
+' adds a row to the EdmCmdDataCollection table, each --struct NAME Field=Value;... a structure,
+' each --child Field=Value;... a child document), prints pOutput, the global service's
+' ParameterList and the global source's error message, then calls ExitEventHandler.
 '   ValriNor.Example.exe [--open FILE]... METHOD [Field=Value]... [--row Field=Value;...]...
+'                        [--struct NAME Field=Value;...]... [--child Field=Value;...]...
 Imports System.Reflection
 Imports XPlmComDataTypes
 
@@ -24,11 +26,14 @@ Module Program
                     pInput.ParameterList.FieldCollection.AddField("EdmCmdDataCollection", rows)
                     pInput.ParameterList.TableCollection.Add(rows)
                 End If
-                Dim row As New CFieldCollection
-                For Each pair As String In args(i + 1).Split(";"c)
-                    row.AddField(pair.Split("="c)(0), pair.Substring(pair.IndexOf("="c) + 1))
-                Next
-                rows.FieldCollectionTable.Add(row)
+                rows.FieldCollectionTable.Add(Fields(args(i + 1)))
+                i += 1
+            ElseIf args(i) = "--struct" AndAlso i + 2 < args.Length Then
+                pInput.ParameterList.StructureCollection.Add(New CStructure With {.Name = args(i + 1), .FieldCollection = Fields(args(i + 2))})
+                i += 2
+            ElseIf args(i) = "--child" AndAlso i + 1 < args.Length Then
+                If pInput.Children Is Nothing Then pInput.Children = New CXPlmDocumentCollection
+                pInput.Children.Add(New CXPlmDocument With {.ParameterList = New CParameterList With {.FieldCollection = Fields(args(i + 1))}})
                 i += 1
             ElseIf method Is Nothing Then
                 method = args(i)
@@ -38,7 +43,7 @@ Module Program
             i += 1
         End While
         If method Is Nothing Then
-            Console.Error.WriteLine("usage: ValriNor.Example.exe [--open FILE]... METHOD [Field=Value]... [--row Field=Value;...]...")
+            Console.Error.WriteLine("usage: ValriNor.Example.exe [--open FILE]... METHOD [Field=Value]... [--row Field=Value;...]... [--struct NAME Field=Value;...]... [--child Field=Value;...]...")
             Return 2
         End If
 
@@ -68,10 +73,25 @@ Module Program
         Console.WriteLine("pOutput:")
         Console.Write(callArgs(1).ToString())
         Console.WriteLine("ParameterList:")
-        Dim answer As IParameterList = New XPlmComService.CGlobalService().ParameterList
-        If answer IsNot Nothing Then Console.Write(answer.ToString())
+        Dim service As New XPlmComService.CGlobalService()
+        If service.ParameterList IsNot Nothing Then Console.Write(service.ParameterList.ToString())
+        ' The global source of the error message: the service's field ErrorMessage, or the temp file
+        ' ErrorMessage.txt when PDMPUseFileForErrorMessageTransfer is "1" or "true".
+        Dim errorText As String = If(service.FieldCollection Is Nothing, "", service.FieldCollection.getItemByName2("ErrorMessage"))
+        Dim errorFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "ErrorMessage.txt")
+        If {"1", "true"}.Contains(LCase(New XPlmComConnector.CXPlmClassFactory().Create().GetProperty("PDMPUseFileForErrorMessageTransfer"))) AndAlso IO.File.Exists(errorFile) Then errorText = IO.File.ReadAllText(errorFile)
+        If errorText <> "" Then Console.WriteLine("ErrorMessage = " & errorText)
 
         engine.ExitEventHandler(New CXPlmDocument, New CXPlmDocument)
         Return 0
+    End Function
+
+    ''' <summary>The fields of "Field=Value;Field=Value".</summary>
+    Private Function Fields(text As String) As CFieldCollection
+        Dim fc As New CFieldCollection
+        For Each pair As String In text.Split(";"c)
+            fc.AddField(pair.Split("="c)(0), pair.Substring(pair.IndexOf("="c) + 1))
+        Next
+        Return fc
     End Function
 End Module
