@@ -39,6 +39,9 @@ Public Class CardTests
     Public Sub Update_properties_and_title_block_write_the_vault_values_into_the_model()
         Dim bolt As String = CheckedIn("bolt.prt", "DESCRIPTION=Bolt", "PART_NUMBER=B-1")
         SetVariable(bolt, "Description", "Bolt M8")
+        ' A title block of one property still gets its summary.
+        EditConfig("PDMPCreoParametricTransaction.xml",
+                   Sub(xml) xml.Descendants("Field").Single(Function(f) CStr(f.Attribute("Name")) = "DRAWING_NUMBER").Remove())
         MGlobal.errorHandlerType = 0
 
         Answering("OK", Sub()
@@ -48,7 +51,6 @@ Public Class CardTests
 
         Assert.Equal("Bolt M8", Parameter(bolt, "DESCRIPTION"))
         Assert.Equal("1", Parameter(bolt, "REVISION"))
-        Assert.Equal("B-1", Parameter(bolt, "DRAWING_NUMBER"))
         Assert.Equal(2, Shown.Count)
         Assert.StartsWith(New XPlmComConnector.CXPlmComApplication().GetMessage("R0165"), Shown(0))
     End Sub
@@ -67,7 +69,9 @@ Public Class CardTests
         File.Delete(CCreoParametric.LastBrowserUrl)
         Run("pdmpViewTreeInBrowser")
         Dim tree As String = File.ReadAllText(CCreoParametric.LastBrowserUrl)
-        Assert.Contains("bolt.prt", tree)
+        ' The root row has no arrow, its child has one.
+        Assert.Matches("<td class=""indent""></td>\s*<td>frame.asm</td>", tree)
+        Assert.Matches("<td class=""indent""><img [^\n]*</td>\s*<td>bolt.prt</td>", tree)
     End Sub
 
     <Fact>

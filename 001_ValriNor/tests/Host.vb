@@ -47,6 +47,8 @@ Public MustInherit Class Host
         CCreoParametric.Renamed.Clear()
         CCreoParametric.ActiveModel = ""
         MGlobal.errorMessage = ""
+        ' The global service keeps its fields for the whole process.
+        Dim service As New XPlmComService.CGlobalService With {.FieldCollection = Nothing, .Properties = Nothing}
         MGlobal.errorHandlerType = 1
         ' The CAD installation names its reload helper in the registry; the helper is the stand-in.
         Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Tellenix Systemes SolidWorks Corp\mcp").SetValue("VERSION", "9")

@@ -48,14 +48,15 @@ Public Class PluginTests
     End Sub
 
     <Fact>
-    Public Sub RefGetAll_returns_the_references_of_the_assembly()
+    Public Sub RefGetAll_returns_the_references_of_the_assembly_a_missing_one_too()
         Dim bolt As String = Model("bolt.prt", "DESCRIPTION=Bolt")
-        Dim frame As String = Model("frame.asm", "DESCRIPTION=Frame", "bolt.prt")
+        Dim frame As String = Model("frame.asm", "DESCRIPTION=Frame", "bolt.prt", "missing.prt")
 
         Dim root As IXPlmDocument = Run("RefGetAll", Input("ModelFullName=" & frame)).Children(1)
 
         Assert.Equal(frame, root.ParameterList.FieldCollection.getItemByName2("ModelFullName"))
         Assert.Equal(bolt, root.Children(1).ParameterList.FieldCollection.getItemByName2("ModelFullName"))
+        Assert.Equal(Path.Combine(Models, "missing.prt"), root.Children(2).ParameterList.FieldCollection.getItemByName2("ModelFullName"))
     End Sub
 
     <Fact>

@@ -102,13 +102,17 @@ Public Class VaultTests
         Cad.SetProperty(frame, "DESCRIPTION", "Frame 2", 0)
         Run("pdmpCheckin")
         Assert.Equal("2", Record(frame)("Version"))
+        File.WriteAllText(frame, "param DESCRIPTION=Local")
+
+        Answering("Cancel", Sub() Run("pdmpGetVersion"))
+        Assert.Equal("param DESCRIPTION=Local", File.ReadAllText(frame))
 
         Answering(Sub(form)
                       AllControls(form).OfType(Of ListBox)().Single().SelectedItem = "1"
                       form.AcceptButton.PerformClick()
                   End Sub, Sub() Run("pdmpGetVersion"))
 
-        Assert.StartsWith("History of frame.asm: ", Shown.Single())
+        Assert.StartsWith("History of frame.asm: ", Shown.Last())
         Assert.Equal(first, File.ReadAllText(frame))
     End Sub
 
@@ -118,14 +122,19 @@ Public Class VaultTests
         Run("PostSaveHandler", Input("ModelFullName=" & bolt))
         Assert.NotNull(Record(bolt))
 
+        Run("PostCopyAllHandler", Input("OrigModelFullName=" & bolt))
+        Assert.Null(New XPlmComService.CGlobalService().Properties)
         Dim copy As String = Model("bolt_copy.prt", "DESCRIPTION=Bolt")
         Run("PostCopyAllHandler", Input("OrigModelFullName=" & bolt, "DestModelName=bolt_copy.prt"))
         Assert.NotNull(Record(copy))
     End Sub
 
-    Private Sub VaultEvent(ParamArray fields As String())
+    ''' <summary>Calls exProcToInProc with one EdmCmdDataCollection row for each list of fields.</summary>
+    Private Sub VaultEvent(ParamArray rowFields As String()())
         Dim rows As New CTable With {.Name = "EdmCmdDataCollection"}
-        rows.FieldCollectionTable.Add(Input(fields).ParameterList.FieldCollection)
+        For Each fields As String() In rowFields
+            rows.FieldCollectionTable.Add(Input(fields).ParameterList.FieldCollection)
+        Next
         Dim pInput As IParameterList = New CParameterList
         pInput.FieldCollection.AddField("Vault", Path.GetFileName(VaultDir))
         pInput.TableCollection.Add(rows)
@@ -133,14 +142,24 @@ Public Class VaultTests
     End Sub
 
     <Fact>
-    Public Sub A_CAD_version_file_added_in_the_vault_is_added_as_the_plain_file()
-        Dim versionFile As String = Model("gear.prt.3", "DESCRIPTION=Gear")
+    Public Sub CAD_version_files_added_in_the_vault_leave_the_plain_file_of_the_highest()
+        ' The PDM side has added both version files, copies of those outside the vault.
+        For Each version As String In {"2", "3"}
+            Dim versionFile As String = Model("gear.prt." & version, "DESCRIPTION=Gear " & version)
+            File.Copy(versionFile, Path.Combine(Root, "gear.prt." & version))
+            Run("PostSaveHandler", Input("ModelFullName=" & versionFile))
+        Next
 
-        VaultEvent("meCmdType=12", "mbsStrData1=" & versionFile, "mbsStrData2=" & versionFile)
+        VaultEvent({"meCmdType=12", "mbsStrData1=" & Path.Combine(Models, "gear.prt.3"), "mbsStrData2=" & Path.Combine(Root, "gear.prt.3")},
+                   {"meCmdType=12", "mbsStrData1=" & Path.Combine(Models, "gear.prt.2"), "mbsStrData2=" & Path.Combine(Root, "gear.prt.2")})
 
         Dim gear As String = Path.Combine(Models, "gear.prt")
         Assert.NotNull(Record(gear))
-        Assert.Equal("param DESCRIPTION=Gear", File.ReadAllText(gear).Trim())
+        Assert.Equal("param DESCRIPTION=Gear 3", File.ReadAllText(gear).Trim())
+        Assert.Equal({gear}, Directory.GetFiles(Models))
+        Dim bolt As String = Model("bolt.prt", "DESCRIPTION=Bolt")
+        Run("PostSaveHandler", Input("ModelFullName=" & bolt))
+        Assert.NotNull(Record(bolt))
     End Sub
 
     <Fact>
@@ -148,9 +167,9 @@ Public Class VaultTests
         Dim bolt As String = CheckedInFrame().Replace("frame.asm", "bolt.prt")
         Dim boltRecord As Dictionary(Of String, String) = Record(bolt)
 
-        VaultEvent("meCmdType=15", "mbsStrData1=" & bolt, "mbsStrData2=" & Path.Combine(Models, "nut.prt"), "mlObjectID1=" & boltRecord("FileID"), "mlObjectID2=" & boltRecord("FolderID"))
+        VaultEvent({"meCmdType=15", "mbsStrData1=" & bolt, "mbsStrData2=" & Path.Combine(Models, "nut.prt"), "mlObjectID1=" & boltRecord("FileID"), "mlObjectID2=" & boltRecord("FolderID")})
 
-        Assert.Equal(New XPlmComConnector.CXPlmComApplication().GetMessage("PDMP0113"), MGlobal.errorMessage)
+        Assert.Equal(New XPlmComConnector.CXPlmComApplication().GetMessage("PDMP0113"), MUtilities.getErrorMessageFromGlobalSource())
     End Sub
 
     <Fact>
