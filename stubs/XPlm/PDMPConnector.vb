@@ -115,6 +115,11 @@ Namespace PDMPConnector
             Next
         End Sub
 
+        ''' <summary>One more than the highest id in the field of every file, "1" for an empty vault.</summary>
+        Private Function NextId(idField As String) As String
+            Return (Files.Cast(Of IFieldCollection)().Select(Function(f) CInt(f.getItemByName2(idField))).DefaultIfEmpty(0).Max() + 1).ToString()
+        End Function
+
         Private Function VersionFile(file As IFieldCollection, version As String) As String
             Return Path.Combine(m_Root, ".vault", file.getItemByName2("FileID") & "." & version)
         End Function
@@ -151,9 +156,9 @@ Namespace PDMPConnector
                     fc.AddField("SourceFullName", name)
                     If file Is Nothing AndAlso name.StartsWith(m_Root, StringComparison.OrdinalIgnoreCase) AndAlso IO.File.Exists(name) Then
                         file = New CFieldCollection
-                        file.AddField("FileID", (Files.Cast(Of IFieldCollection)().Select(Function(f) CInt(f.getItemByName2("FileID"))).DefaultIfEmpty(0).Max() + 1).ToString())
+                        file.AddField("FileID", NextId("FileID"))
                         Dim sameFolder As IFieldCollection = Files.Cast(Of IFieldCollection)().FirstOrDefault(Function(f) Path.GetDirectoryName(f.getItemByName2("ModelFullName")) = Path.GetDirectoryName(name))
-                        file.AddField("FolderID", If(sameFolder?.getItemByName2("FolderID"), (Files.Cast(Of IFieldCollection)().Select(Function(f) CInt(f.getItemByName2("FolderID"))).DefaultIfEmpty(0).Max() + 1).ToString()))
+                        file.AddField("FolderID", If(sameFolder?.getItemByName2("FolderID"), NextId("FolderID")))
                         file.AddField("ModelFullName", name)
                         file.AddField("Version", "0")
                         file.AddField("mbsLockUser", "")
