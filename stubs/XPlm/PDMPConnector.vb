@@ -260,9 +260,8 @@ Namespace PDMPConnector
                         Next
                         Dim kept As ITableCollection = m_State.TableCollection
                         m_State.TableCollection = New CTableCollection
-                        m_State.TableCollection.Add(rest)
                         For Each table As ITable In kept
-                            If table.Name <> "Files" Then m_State.TableCollection.Add(table)
+                            m_State.TableCollection.Add(If(table.Name = "Files", rest, table))
                         Next
                     End If
                 Case "getWhereUsedFromFile"
