@@ -470,7 +470,7 @@ namespace XPlmIntegrationCreator
                                     {
                                         CommonFilesLocation = location,
                                         Is64Bit = root.Is64Bit,
-                                        VersionRegistryKey = $"{root}\\{subKeyName}",
+                                        VersionRegistryKey = $"{root.Key}\\{subKeyName}",
                                         Version = subKeyName,
                                         IsMatchingWithXPlmInstallation = Regex.IsMatch(subKeyName, @"^" + xplmConnectorVersion + @"(\.[0-9]+)*$"),
                                     };
@@ -632,9 +632,8 @@ namespace XPlmIntegrationCreator
             }
         }
         /// <summary>
-        /// The SolutionPath check runs on the combined path, which is never blank because
-        /// workingDir is not empty, so a missing SolutionPath resolves to the working folder
-        /// itself.
+        /// Builds one project with its BuildCommand; a missing BuildCommand or SolutionPath stops
+        /// the run with an error. The SolutionPath is taken relative to the working folder.
         /// </summary>
         private void BuildProject(IFieldCollection project)
         {
@@ -646,8 +645,9 @@ namespace XPlmIntegrationCreator
             string buildCommand = project.getItemByName2("BuildCommand");
             if (string.IsNullOrWhiteSpace(buildCommand)) ShowError($"No BuildCommand set for project {name}.", true);
 
-            string solutionPath = Path.Combine(workingDir, project.getItemByName2("SolutionPath"));
+            string solutionPath = project.getItemByName2("SolutionPath");
             if (string.IsNullOrWhiteSpace(solutionPath)) ShowError($"No SolutionPath set for project {name}.", true);
+            solutionPath = Path.Combine(workingDir, solutionPath);
             // #solutionPath# is replaced before the other variables, so a variable value cannot
             // inject a different solution path through that token.
             buildCommand = buildCommand.Replace("#solutionPath#", solutionPath);
