@@ -53,32 +53,35 @@ Public Class CMainModule
 
             xplmCAD.Open(fileFullPath)
 
-            PrepareCustomPropertiesTraverseFilter(traverseOpts)
-            Dim xplmDoc As XPlmComDataTypes.IXPlmDocument = xplmCAD.TraverseGeneric(fileFullPath, traverseOpts)
+            Try
+                PrepareCustomPropertiesTraverseFilter(traverseOpts)
+                Dim xplmDoc As XPlmComDataTypes.IXPlmDocument = xplmCAD.TraverseGeneric(fileFullPath, traverseOpts)
 
 
-            If xplmDoc Is Nothing Then
-                Throw New Exception(GetResourceText("0037", ""))
-            End If
+                If xplmDoc Is Nothing Then
+                    Throw New Exception(GetResourceText("0037", ""))
+                End If
 
-            ' xplmRsltDoc is still Nothing at this point, so a new result document is always
-            ' created.
-            If xplmRsltDoc Is Nothing Then
-                xplmRsltDoc = New XPlmComDataTypes.CXPlmDocument
-                xplmRsltDoc.ParameterList = New XPlmComDataTypes.CParameterList
-            End If
+                ' xplmRsltDoc is still Nothing at this point, so a new result document is always
+                ' created.
+                If xplmRsltDoc Is Nothing Then
+                    xplmRsltDoc = New XPlmComDataTypes.CXPlmDocument
+                    xplmRsltDoc.ParameterList = New XPlmComDataTypes.CParameterList
+                End If
 
-            xplmRsltDoc.Children = New CXPlmDocumentCollection
-            xplmRsltDoc.Children.Add(xplmDoc)
+                xplmRsltDoc.Children = New CXPlmDocumentCollection
+                xplmRsltDoc.Children.Add(xplmDoc)
+            Finally
+                Dim pl1 As CFieldCollection
+                pl1 = New CFieldCollection
+                pl1.AddField("EraseAll", "1")
 
-            Dim pl1 As CFieldCollection
-            pl1 = New CFieldCollection
-            pl1.AddField("EraseAll", "1")
-
-            ' The model is closed before it is erased, using the same path that was opened above.
-            ' Erase receives EraseAll = 1 as its option list.
-            xplmCAD.Close(fileFullPath)
-            xplmCAD.Erase(fileFullPath, pl1)
+                ' The model is closed before it is erased, using the same path that was opened
+                ' above, also when the traversal failed. Erase receives EraseAll = 1 as its option
+                ' list.
+                xplmCAD.Close(fileFullPath)
+                xplmCAD.Erase(fileFullPath, pl1)
+            End Try
             logEnd()
             Exit Sub
         Catch ex As Exception
@@ -813,6 +816,8 @@ Public Class CMainModule
 
     Public Sub CreoParametricEvent_PostSaveAllNotify(ByRef pInput As XPlmComDataTypes.CXPlmDocument, ByRef pOutput As XPlmComDataTypes.CXPlmDocument)
         Try
+            logStart()
+
             If GetXPlmProperty("CreoParametricEvent_PostSaveAllNotify", True) = "TRUE" Then
                 HandleEvent("CreoParametricEvent_PostSaveAllNotify", pInput, pOutput)
             End If
@@ -1077,7 +1082,7 @@ Public Class CMainModule
                                 setErrorMessageToGlobalSource(errorMessage)
                             End If
                         Catch ex As Exception
-                            errorMessage = String.Format(fullFilename & ": " & GetResourceText("0092", "PDMP") & ": " & ex.Message)
+                            errorMessage = fullFilename & ": " & GetResourceText("0092", "PDMP") & ": " & ex.Message
                             log(5, errorMessage)
                             setErrorMessageToGlobalSource(errorMessage)
                         End Try

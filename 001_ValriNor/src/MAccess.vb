@@ -355,8 +355,8 @@ Module MAccess
             log(3, "OUTPUT")
             log(3, output)
 
-            Dim tableCollection As ITableCollection = output.Children(1).ParameterList.TableCollection
-            ' A response without tables is treated as a failed undo.
+            Dim tableCollection As ITableCollection = output?.Children?(1)?.ParameterList?.TableCollection
+            ' A response without a child, a parameter list or tables is treated as a failed undo.
             If tableCollection Is Nothing OrElse tableCollection.Count = 0 Then
                 Return False
             End If
@@ -453,7 +453,7 @@ Module MAccess
                     ' case-insensitively as a prefix, using the current culture. The session name
                     ' loses its last character first, so a 10-character session name matches on
                     ' its first 9.
-                    If Not String.IsNullOrEmpty(sessionName) And lockSource.StartsWith(sessionName, True, Nothing) Then
+                    If Not String.IsNullOrEmpty(sessionName) AndAlso lockSource.StartsWith(sessionName, True, Nothing) Then
                         isCheckedOutByUser = True
                     Else
 
@@ -464,7 +464,7 @@ Module MAccess
                             sessionName = sessionName.Remove(sessionName.Length - 1)
                         End If
 
-                        If Not String.IsNullOrEmpty(sessionName) And lockSource.StartsWith(sessionName, True, Nothing) Then
+                        If Not String.IsNullOrEmpty(sessionName) AndAlso lockSource.StartsWith(sessionName, True, Nothing) Then
                             isCheckedOutByUser = True
                         Else
                             isCheckedOutByUser = False

@@ -20,8 +20,9 @@ Module MConvert
       'Achieve this by comparing the target's containing directory structure with LocalVaultDir. If it's a mismatch,
       'perform disconnect/reconnect.
       If Not String.IsNullOrEmpty(LocalVaultDir) Then
-        ' The comparison ignores case, so "d:\testvault\a.prt" counts as inside "D:\TestVault".
-        If Not modelFullName.StartsWith(LocalVaultDir, True, Nothing) Then
+        ' The comparison ignores case, so "d:\testvault\a.prt" counts as inside "D:\TestVault",
+        ' while "D:\TestVault2\a.prt" does not.
+        If Not modelFullName.StartsWith(LocalVaultDir.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar, True, Nothing) Then
           disconnect()
         End If
       End If

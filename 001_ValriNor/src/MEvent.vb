@@ -410,7 +410,7 @@ Friend Module MEvent
 		Catch ex As Exception
 			Throw
 		Finally
-			logEnd(2)
+			logEnd(4)
 		End Try
 	End Sub
 

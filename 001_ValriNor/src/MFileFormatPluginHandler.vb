@@ -451,11 +451,19 @@ Module MFileFormatPluginHandler
 
                 creoResult = xplmCAD.GetDocument(ModelFullName, traverseOptions)
 
-                If Not connect(ModelFullName) Then Exit Sub
+                ' The early exits remove a model loaded view-only and publish an empty list, as the
+                ' end of this Sub does.
+                If Not connect(ModelFullName) Then
+                    If blnIsOpen Then deleteThisObject(ModelFullName)
+                    iGlobal.ParameterList = New CParameterList
+                    Exit Sub
+                End If
 
                 Dim dataCardVariables As IXPlmDocument = getDataCardVariables(ModelFullName)
                 If dataCardVariables Is Nothing Then
                     log(3, "getDataCardVariables returns no result")
+                    If blnIsOpen Then deleteThisObject(ModelFullName)
+                    iGlobal.ParameterList = New CParameterList
                     Exit Sub
                 End If
 

@@ -65,7 +65,7 @@ Module MHistory
       Dim versions As IXPlmDocument = showHistory(aDoc)
       ' A missing first child, parameter list or field collection means no version can be read.
       ' The model window is reactivated and False is returned.
-      If versions Is Nothing OrElse versions.Children(1) Is Nothing OrElse versions.Children(1).ParameterList Is Nothing OrElse versions.Children(1).ParameterList.FieldCollection Is Nothing Then
+      If versions Is Nothing OrElse versions.Children Is Nothing OrElse versions.Children(1) Is Nothing OrElse versions.Children(1).ParameterList Is Nothing OrElse versions.Children(1).ParameterList.FieldCollection Is Nothing Then
         log(3, "Return value of showHistory was empty")
         ActivateCreoParametricWindow(modelFullName)
         ret = False

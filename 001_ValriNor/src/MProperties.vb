@@ -221,8 +221,9 @@ Module MProperties
                     Dim msg As String = GetResourceText("0090", "PDMP") & Environment.NewLine
                     For Each field As IField In iStructure.FieldCollection
                         ' Appends one line per field. For example, a header "H" and a field Color
-                        ' = Red gives "H", then "Color with value Red".
-                        msg = String.Format(msg & "{0} with value {1}" & Environment.NewLine, field.Name, field.Value)
+                        ' = Red gives "H", then "Color with value Red". Only the new line is
+                        ' formatted, so braces in the text already collected stay as they are.
+                        msg &= String.Format("{0} with value {1}" & Environment.NewLine, field.Name, field.Value)
                     Next
 
                     ShowMessageBox(msg, GetResourceText("0165", "R"), _

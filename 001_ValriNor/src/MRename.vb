@@ -232,12 +232,13 @@ Module MRename
                 For Each child As XPlmComDataTypes.IXPlmDocument In childs
                     ' getItemByName can return Nothing, and a missing or empty errormessage counts
                     ' as no error. Any non-empty message stops the run before the CAD session is
-                    ' renamed.
+                    ' renamed; the parents checked out above are checked in again unchanged.
                     Dim errorMessage As XPlmComDataTypes.IField = child.ParameterList.FieldCollection.getItemByName("errormessage")
                     If errorMessage IsNot Nothing Then
                         Dim errorMessageText As String = errorMessage.StringValue
                         If Not String.IsNullOrEmpty(errorMessageText) Then
                             ShowMessageBox(errorMessageText, xplmApp.GetMessage("PDMP0105"), MessageBoxButtons.OK, MessageBoxIcon.Error, DialogResult.OK)
+                            If filteredParent IsNot Nothing AndAlso filteredParent.Count > 0 Then checkinAllParents(filteredParent)
                             ActivateCreoParametricWindow(modelFullName)
                             Return False
                         End If
@@ -245,9 +246,13 @@ Module MRename
                 Next
             End If
 
-            ' The Boolean result is not read. Exceptions inside are only logged, so the steps
-            ' below run either way.
-            RenameInCreoParametric(currentModelFullName, currentModelname1, newModelname1)
+            ' A failed CAD rename was reported by errorhandler inside the call. The run ends there,
+            ' and the parents checked out above are checked in again unchanged.
+            If Not RenameInCreoParametric(currentModelFullName, currentModelname1, newModelname1) Then
+                If filteredParent IsNot Nothing AndAlso filteredParent.Count > 0 Then checkinAllParents(filteredParent)
+                ActivateCreoParametricWindow(modelFullName)
+                Return False
+            End If
 
             ' This runs only when parents were checked out and reloaded above, so
             ' selectedCADDocuments holds those parents and not the original selection.
@@ -648,6 +653,7 @@ Module MRename
 
         Catch ex As Exception
             errormessage = ex.Message
+            ShowMessageBox(errormessage, xplmApp.GetMessage("PDMP0071"), MessageBoxButtons.OK, MessageBoxIcon.Error, DialogResult.OK)
         Finally
             logEnd(7)
         End Try
@@ -709,7 +715,7 @@ Module MRename
 
             ' Both checks compare by prefix and ignore case. A lock whose session name starts with
             ' the current session name counts as the current user's.
-            If Not String.IsNullOrEmpty(currentSessionName) And sessionName.StartsWith(currentSessionName, True, Nothing) Then
+            If Not String.IsNullOrEmpty(currentSessionName) AndAlso sessionName.StartsWith(currentSessionName, True, Nothing) Then
                 log(9, "Object is checked out by current user!")
                 Return True
             End If
@@ -723,7 +729,7 @@ Module MRename
                 currentSessionName = currentSessionName.Remove(currentSessionName.Length - 1)
             End If
 
-            If Not String.IsNullOrEmpty(currentSessionName) And sessionName.StartsWith(currentSessionName, True, Nothing) Then
+            If Not String.IsNullOrEmpty(currentSessionName) AndAlso sessionName.StartsWith(currentSessionName, True, Nothing) Then
                 Return True
             End If
 
@@ -801,7 +807,7 @@ Module MRename
 
     ''' <summary>
     ''' Renames the model in the CAD session from modelFullName to originModelPath combined with
-    ''' newName. Returns False only when an exception was caught and logged.
+    ''' newName. Returns False only when an exception was caught and passed to errorhandler.
     ''' </summary>
     Private Function RenameInCreoParametric(ByVal modelFullName As String, ByVal originModelPath As String, ByVal newName As String) As Boolean
 
@@ -852,8 +858,8 @@ Module MRename
             result = True
 
         Catch ex As Exception
-            ' do not pass the error to caller because no reaction possible.
             log(3, "Exception during Rename: " & ex.ToString)
+            errorhandler(ex)
         Finally
             If ChangeWorkingDirectoryBack Then
                 log(10, String.Format("Change the active working directory back to ({0})", currentWorkingDirectory))

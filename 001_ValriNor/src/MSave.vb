@@ -160,10 +160,9 @@ Public Module MSave
                 ' name before the add.
                 targetPath = IO.Path.Combine(targetPath, destModelName)
                 ArrangeModelFullNameVersionToModelFullName(searchFile, targetPath)
-                AddCopiedFileToVault(targetPath)
-                ' True means a file was found. AddCopiedFileToVault handles its own errors and
-                ' returns nothing, so the add itself may still have failed.
-                Return True
+                ' True means a file was found and added. AddCopiedFileToVault handles its own errors
+                ' and returns False when the add failed.
+                Return AddCopiedFileToVault(targetPath)
             End If
             Return False
         Catch ex As Exception
@@ -174,7 +173,8 @@ Public Module MSave
         End Try
     End Function
 
-    Private Sub AddCopiedFileToVault(ByRef modelFullName As String)
+    Private Function AddCopiedFileToVault(ByRef modelFullName As String) As Boolean
+        AddCopiedFileToVault = False
         Try
             logStart(5)
             Dim aPlmDoc As XPlmComDataTypes.IXPlmDocument = New XPlmComDataTypes.CXPlmDocument
@@ -196,9 +196,9 @@ Public Module MSave
 
             Dim addFilesIndocument As XPlmComDataTypes.CXPlmDocument = New XPlmComDataTypes.CXPlmDocument()
             addFilesIndocument.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "addFiles", Nothing)
-            ' Without the addFiles template the add is skipped silently.
+            ' Without the addFiles template the add is skipped and reported as failed.
             If addFilesIndocument.ParameterList Is Nothing Then
-                Return
+                Return False
             End If
             If addFilesIndocument.Children Is Nothing Then
                 addFilesIndocument.Children = New XPlmComDataTypes.CXPlmDocumentCollection
@@ -212,21 +212,29 @@ Public Module MSave
             Dim xPlmAddFiles As XPlmComDataTypes.IXPlmDocument = xplmPLM.InvokeMethod(addFilesIndocument)
             log(7, "OUTPUT")
             log(7, xPlmAddFiles)
+            AddCopiedFileToVault = True
 
         Catch ex As Exception
             errorhandler(ex)
         Finally
             logEnd(5)
         End Try
-    End Sub
+    End Function
 
     Public Function AddFilesToVault(ByRef modelFullName As String, ByRef iRoot As XPlmComDataTypes.IXPlmDocument, Optional doSaveOnDisk As Boolean = True) As Boolean
         AddFilesToVault = False
         Try
             logStart(g_LogLevel_Production)
-            ' Unlike save, the vault check and connect run on the name as passed. The
-            ' active-document fallback and the local save come afterwards, and no version files
-            ' are cleaned up here.
+            ' As in save, the vault check and connect run on the name after the active-document
+            ' fallback and the local save. Unlike save, no version files are cleaned up here.
+            If String.IsNullOrEmpty(modelFullName) Then
+                modelFullName = xplmCAD.GetActiveDocument
+            End If
+
+            If doSaveOnDisk = True Then
+                modelFullName = CreoLocalSave(modelFullName)
+            End If
+
             If doesFileBelongToAnyVault(modelFullName) = False Then
                 log(g_LogLevel_BugTracing, "File does not belong to a vault. Cancel Add Files To Vault process")
                 Exit Try
@@ -234,14 +242,6 @@ Public Module MSave
 
             If connect(modelFullName) = False Then
                 Exit Try
-            End If
-
-            If String.IsNullOrEmpty(modelFullName) Then
-                modelFullName = xplmCAD.GetActiveDocument
-            End If
-
-            If doSaveOnDisk = True Then
-                modelFullName = CreoLocalSave(modelFullName)
             End If
 
             iRoot = DoTraverseModel(modelFullName, TraverseMode.StandardCompoentsTrue)
@@ -500,7 +500,7 @@ Public Module MSave
                         ' An existing TargetPath is left unchanged.
                         If (String.IsNullOrEmpty(adoc.ParameterList.FieldCollection.getItemByName2("TargetPath"))) Then
                             log(g_LogLevel_Debug + 2, "TargetPath does not exist in document")
-                            If (modelFullName.StartsWith(LocalVaultDir, True, Nothing)) Then
+                            If Not String.IsNullOrEmpty(LocalVaultDir) AndAlso modelFullName.StartsWith(LocalVaultDir, True, Nothing) Then
                                 targetPath = IO.Path.GetDirectoryName(modelFullName)
                             Else
                                 ' Files outside the local vault get an empty TargetPath. The check
@@ -515,15 +515,14 @@ Public Module MSave
                             newIfield.Name = "TargetPath"
                             newIfield.Value = targetPath
                             adoc.ParameterList.FieldCollection.Update2(newIfield)
-
-                            resultTargetPath = True
                         End If
+                        resultTargetPath = True
                     End If
                 Next
             End If
-            ' This is True only if at least one document has collaboration data or just received a
-            ' TargetPath. An empty list, or a list where every document already had a TargetPath,
-            ' gives False, and _AddFiles then stops without adding anything.
+            ' This is True for any non-empty list, whether documents have collaboration data, just
+            ' received a TargetPath or already had one. Only an empty list gives False, and
+            ' _AddFiles then stops without adding anything.
             _SetTargetPath = resultTargetPath
         Catch ex As Exception
             errorhandler(ex)

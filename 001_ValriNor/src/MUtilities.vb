@@ -810,8 +810,8 @@ Module MUtilities
     ''' DocumentList and DocumentMultiList contains all objects (XPlmDocuments)
     Public Sub Flat(ByRef iDocument As XPlmComDataTypes.IXPlmDocument, ByRef DocumentList As XPlmComDataTypes.CXPlmDocumentCollection, ByRef DocumentMultiList As XPlmComDataTypes.CXPlmMultiMapDocumentCollection, distinguishMembers As Boolean, Optional upperCaseKey As Boolean = False, Optional bottomToTopSort As Boolean = False)
         ' Walks the tree and fills both collections in place, creating them when they are passed
-        ' as Nothing. The key is the lower-cased ModelFullName followed by the lower-cased member
-        ' name when distinguishMembers is set; "c:\w\bolt.prt" and "m8" give "c:\w\bolt.prtm8".
+        ' as Nothing. The key is the lower-cased (with upperCaseKey upper-cased) ModelFullName
+        ' followed by the lower-cased member name when distinguishMembers is set; "c:\w\bolt.prt" and "m8" give "c:\w\bolt.prtm8".
         ' The list gets only the first document per key, while the multimap keeps every
         ' occurrence. With bottomToTopSort children are added before their parent, otherwise the
         ' parent comes first. Errors go to errorhandler and leave the lists partly filled.
@@ -825,7 +825,7 @@ Module MUtilities
             ' A document without ParameterList stops the whole walk through errorhandler.
             If iDocument.ParameterList Is Nothing Then Throw New Exception("Passed Document for Flat Operation has no ParameterList")
             Dim mfn As String = iDocument.ParameterList.FieldCollection.getItemByName2("ModelFullName").ToLower
-            If upperCaseKey Then mfn.ToUpper()
+            If upperCaseKey Then mfn = mfn.ToUpper()
 
             Dim memberName As String = String.Empty
             If distinguishMembers Then memberName = iDocument.ParameterList.FieldCollection.getItemByName2("ModelMemberName").ToLower
@@ -2807,7 +2807,7 @@ Module MUtilities
             Dim pResultDoc As IXPlmDocument
             Dim pDoc As IXPlmDocument = New CXPlmDocument()
             pDoc.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "browseFolder", Nothing)
-            If pDoc Is Nothing Then
+            If pDoc.ParameterList Is Nothing Then
                 Return Nothing
             End If
 
@@ -3372,9 +3372,10 @@ Module MUtilities
     ''' Writes one table row per node and recurses into its children. Duplicates (same name and
     ''' member, ignoring case) are skipped only among siblings, because each parent starts a new
     ''' list. The root call passes Nothing, so the root itself is never filtered. A suppressed node
-    ''' gets no row, but its children are still written.
+    ''' gets no row, but its children are still written. The row ids count up through the whole
+    ''' tree, and each row carries the id of its parent's row.
     ''' </summary>
-    Public Sub addObjectsToHtml(ByVal data As Text.StringBuilder, ByVal iDoc As IXPlmDocument, ByVal parentDoc As IXPlmDocument, ByVal id As Integer, ByRef parentId As Integer, ByVal alreadyDisplayedObjects As Generic.List(Of String))
+    Public Sub addObjectsToHtml(ByVal data As Text.StringBuilder, ByVal iDoc As IXPlmDocument, ByVal parentDoc As IXPlmDocument, ByRef id As Integer, ByVal parentId As Integer, ByVal alreadyDisplayedObjects As Generic.List(Of String))
         id = id + 1
         Dim modelIsSuppressed As String = iDoc.ParameterList.FieldCollection.getItemByName2("ModelIsSuppressed")
         Dim mfn As String = iDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")

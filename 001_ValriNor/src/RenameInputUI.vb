@@ -69,11 +69,11 @@ Public Class RenameInputUI
         Next
 
         ' The extension is the text after the last dot of the original name, e.g. "bolt.prt" gives
-        ' "prt". A name without dots makes the whole name the extension.
+        ' "prt". A name without dots makes the whole name the extension. Its case may change.
         Dim splitNames() As String = origName.Split(".".ToCharArray)
         Dim fileType As String = splitNames(splitNames.Length - 1)
 
-        If newName.EndsWith("." & fileType) = False Then
+        If newName.EndsWith("." & fileType, StringComparison.OrdinalIgnoreCase) = False Then
             error_message = MGlobal.xplmApp.GetMessage("PDMP0109")
             Return error_message
         End If
