@@ -38,7 +38,8 @@ Public Class CardTests
     <Fact>
     Public Sub Update_properties_and_title_block_write_the_vault_values_into_the_model()
         Dim bolt As String = CheckedIn("bolt.prt", "DESCRIPTION=Bolt", "PART_NUMBER=B-1")
-        SetVariable(bolt, "Description", "Bolt M8")
+        ' Braces in a value are plain text in the summary.
+        SetVariable(bolt, "Description", "Bolt {M8}")
         ' A title block of one property still gets its summary.
         EditConfig("PDMPCreoParametricTransaction.xml",
                    Sub(xml) xml.Descendants("Field").Single(Function(f) CStr(f.Attribute("Name")) = "DRAWING_NUMBER").Remove())
@@ -49,7 +50,7 @@ Public Class CardTests
                             Run("pdmpUpdateTitleblock")
                         End Sub)
 
-        Assert.Equal("Bolt M8", Parameter(bolt, "DESCRIPTION"))
+        Assert.Equal("Bolt {M8}", Parameter(bolt, "DESCRIPTION"))
         Assert.Equal("1", Parameter(bolt, "REVISION"))
         Assert.Equal(2, Shown.Count)
         Assert.StartsWith(New XPlmComConnector.CXPlmComApplication().GetMessage("R0165"), Shown(0))
@@ -58,7 +59,9 @@ Public Class CardTests
     <Fact>
     Public Sub File_info_and_structure_pages_are_shown_in_the_internal_browser()
         Model("bolt.prt", "DESCRIPTION=Bolt")
-        Dim frame As String = CheckedIn("frame.asm", "DESCRIPTION=Frame", "bolt.prt")
+        Model("sub.asm", "DESCRIPTION=Sub", "bolt.prt")
+        Model("nut.prt", "DESCRIPTION=Nut")
+        Dim frame As String = CheckedIn("frame.asm", "DESCRIPTION=Frame", "sub.asm", "nut.prt")
         Environment.SetEnvironmentVariable("TEMP", Directory.CreateDirectory(Path.Combine(Root, "temp")).FullName)
 
         Run("pdmpInfoFileData")
@@ -69,9 +72,11 @@ Public Class CardTests
         File.Delete(CCreoParametric.LastBrowserUrl)
         Run("pdmpViewTreeInBrowser")
         Dim tree As String = File.ReadAllText(CCreoParametric.LastBrowserUrl)
-        ' The root row has no arrow, its child has one.
-        Assert.Matches("<td class=""indent""></td>\s*<td>frame.asm</td>", tree)
-        Assert.Matches("<td class=""indent""><img [^\n]*</td>\s*<td>bolt.prt</td>", tree)
+        ' The root row has no arrow, its children have one. Rows are numbered through the tree and
+        ' each names the row of its own parent.
+        Assert.Matches("<tr id=""1"" data-parent-id=""0"">\s*<td class=""indent""></td>\s*<td>frame.asm</td>", tree)
+        Assert.Matches("<tr id=""3"" data-parent-id=""2"">\s*<td class=""indent"">[^\n]*<img [^\n]*</td>\s*<td>bolt.prt</td>", tree)
+        Assert.Matches("<tr id=""4"" data-parent-id=""1"">\s*<td class=""indent""><img [^\n]*</td>\s*<td>nut.prt</td>", tree)
     End Sub
 
     <Fact>
@@ -108,6 +113,15 @@ Public Class CardTests
         Dim frame As String = CheckedIn("frame.asm", "DESCRIPTION=Frame", "bolt.prt")
         Cad.Open(bolt)
         Dim refused As New List(Of Boolean)
+
+        ' A name the vault refuses ends the rename; the parent it checked out is checked in again.
+        Model("taken.prt", "DESCRIPTION=Taken")
+        Answering(Sub(form)
+                      DirectCast(form, RenameInputUI).TextBox_ModelName.Text = "taken.prt"
+                      DirectCast(form, RenameInputUI).Button_OK.PerformClick()
+                  End Sub, Sub() Run("pdmpRename"))
+        Assert.True(File.Exists(bolt))
+        Assert.Equal("", Record(frame)("mbsLockUser"))
 
         Answering(Sub(form)
                       Dim ui As RenameInputUI = DirectCast(form, RenameInputUI)
