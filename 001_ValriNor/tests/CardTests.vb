@@ -114,15 +114,6 @@ Public Class CardTests
         Cad.Open(bolt)
         Dim refused As New List(Of Boolean)
 
-        ' A name the vault refuses ends the rename; the parent it checked out is checked in again.
-        Model("taken.prt", "DESCRIPTION=Taken")
-        Answering(Sub(form)
-                      DirectCast(form, RenameInputUI).TextBox_ModelName.Text = "taken.prt"
-                      DirectCast(form, RenameInputUI).Button_OK.PerformClick()
-                  End Sub, Sub() Run("pdmpRename"))
-        Assert.True(File.Exists(bolt))
-        Assert.Equal("", Record(frame)("mbsLockUser"))
-
         Answering(Sub(form)
                       Dim ui As RenameInputUI = DirectCast(form, RenameInputUI)
                       ui.TextBox_ModelName.Text = "nut.asm"

@@ -86,14 +86,6 @@ Public MustInherit Class Host
         Return fullName
     End Function
 
-    ''' <summary>The vault's record of the file: its fields by name.</summary>
-    Protected Shared Function Record(modelFullName As String) As Dictionary(Of String, String)
-        Dim state As XElement = XElement.Load(Path.Combine(VaultDir, ".vault", "state.xml"))
-        Dim row As XElement = state.Descendants("Row").FirstOrDefault(Function(r) r.Elements("Field").Any(Function(f) CStr(f.Attribute("Name")) = "ModelFullName" AndAlso CStr(f.Attribute("Value")) = modelFullName))
-        If row Is Nothing Then Return Nothing
-        Return row.Elements("Field").ToDictionary(Function(f) CStr(f.Attribute("Name")), Function(f) CStr(f.Attribute("Value")))
-    End Function
-
     ''' <summary>The value of a model parameter in the CAD session.</summary>
     Protected Shared Function Parameter(modelFullName As String, name As String) As String
         Dim options As New CTraverseOptions With {.Filter = New CFieldCollection}

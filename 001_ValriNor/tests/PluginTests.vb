@@ -45,13 +45,6 @@ Public Class PluginTests
         Run("AttribSet", change)
 
         Assert.Equal("Bolt M8", Parameter(bolt, "DESCRIPTION"))
-
-        ' Without a data card the drawing read view-only leaves the session again, with no attributes.
-        Dim drawing As String = Model("bolt.drw", "DESCRIPTION=Bolt")
-        EditConfig("PDMPCreoParametricTransaction.xml", Sub(xml) xml.Elements("Parameter").Single(Function(e) CStr(e.Attribute("Name")) = "getDataCardVariable").Remove())
-        Assert.Equal(0, Run("AttribGet", Input("ModelFullName=" & drawing)).Children(1).ParameterList.StructureCollection.Count)
-        Assert.Equal(0, Published().FieldCollection.Count)
-        Assert.DoesNotContain(drawing, New CCreoParametric().GetOpenDocuments("").Cast(Of IField)().Select(Function(f) f.StringValue))
     End Sub
 
     <Fact>

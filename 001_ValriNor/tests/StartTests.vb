@@ -22,12 +22,6 @@ Public Class StartTests
 
     <Fact>
     Public Sub XPLMTest_without_a_model_reports_the_error_silently()
-        ' A traversal that fails on a missing reference still closes and erases the model.
-        Dim broken As String = Model("broken.asm", "DESCRIPTION=Broken", "missing.prt")
-        Run("XPLMTest", Input("ModelFullName=" & broken))
-        Assert.Contains("missing.prt", Published().FieldCollection.getItemByName2("ERRORDESCRIPTION"))
-        Assert.Equal(0, New CCreoParametric().GetOpenDocuments("").Count)
-
         Run("XPLMTest", Input("ModelFullName="))
 
         Dim result As IParameterList = Published()

@@ -8,6 +8,14 @@ Public Class VaultTests
 
     Private ReadOnly Cad As New CCreoParametric
 
+    ''' <summary>The vault's record of the file: its fields by name.</summary>
+    Private Function Record(modelFullName As String) As Dictionary(Of String, String)
+        Dim state As XElement = XElement.Load(Path.Combine(VaultDir, ".vault", "state.xml"))
+        Dim row As XElement = state.Descendants("Row").FirstOrDefault(Function(r) r.Elements("Field").Any(Function(f) CStr(f.Attribute("Name")) = "ModelFullName" AndAlso CStr(f.Attribute("Value")) = modelFullName))
+        If row Is Nothing Then Return Nothing
+        Return row.Elements("Field").ToDictionary(Function(f) CStr(f.Attribute("Name")), Function(f) CStr(f.Attribute("Value")))
+    End Function
+
     Private Function CheckedInFrame() As String
         Model("bolt.prt", "DESCRIPTION=Bolt")
         Dim frame As String = Model("frame.asm", "DESCRIPTION=Frame", "bolt.prt")
