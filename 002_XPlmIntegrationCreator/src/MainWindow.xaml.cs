@@ -179,8 +179,7 @@ namespace XPlmIntegrationCreator
             if (!xmlFiles.Any()) ShowError($"No xml files located in \"{sourcesDir}\". Nothing to create!", true);
             if (xmlFiles.Count() == 1)
             {
-                // GetFiles returns full paths, so this Combine returns the file path unchanged.
-                xmlFile = Path.Combine(sourcesDir, xmlFiles.First());
+                xmlFile = xmlFiles.First();
                 return;
             }
 
@@ -435,7 +434,7 @@ namespace XPlmIntegrationCreator
 
             Dictionary<string, PtcCreoIdent> unsortedPTCFoundProducts = new Dictionary<string, PtcCreoIdent>();
 
-            RootKeyIdent[] fPTCRootSearchKeys =
+            RootKeyIdent[] ptcRootSearchKeys =
             {
                 new RootKeyIdent { Key = "SOFTWARE\\PTC\\Creo Parametric", Is64Bit = true },
                 new RootKeyIdent { Key = "SOFTWARE\\PTC\\PTC Creo Parametric", Is64Bit = true },
@@ -443,7 +442,7 @@ namespace XPlmIntegrationCreator
                 new RootKeyIdent { Key = "SOFTWARE\\Wow6432Node\\PTC\\PTC Creo Parametric", Is64Bit = false },
             };
 
-            foreach (RootKeyIdent root in fPTCRootSearchKeys)
+            foreach (RootKeyIdent root in ptcRootSearchKeys)
             {
                 RegistryKey creoRootKey = Registry.LocalMachine.OpenSubKey(root.Key);
                 if (creoRootKey != null)
@@ -462,7 +461,7 @@ namespace XPlmIntegrationCreator
                                 }
                                 string dictKey = GetCompareKeyDottedVersion(subKeyName);
                                 // When the same version appears under several root keys, the first
-                                // one in the fPTCRootSearchKeys order is kept, so the 64-bit keys,
+                                // one in the ptcRootSearchKeys order is kept, so the 64-bit keys,
                                 // which are listed first, take precedence.
                                 if (!unsortedPTCFoundProducts.ContainsKey(dictKey))
                                 {
@@ -498,7 +497,7 @@ namespace XPlmIntegrationCreator
             }
 
             // find the best matching ident:
-            PtcCreoIdent fForUse = null;
+            PtcCreoIdent creoForUse = null;
             // The walk goes in ascending version order, and a later match replaces an earlier one
             // only when the earlier one is not 64-bit; once a 64-bit match is chosen, it stays.
             foreach (KeyValuePair<string, PtcCreoIdent> pair in sortedPTCFoundProducts)
@@ -508,20 +507,20 @@ namespace XPlmIntegrationCreator
                 {
                     if (p.IsMatchingWithXPlmInstallation)
                     {
-                        if (fForUse == null)
+                        if (creoForUse == null)
                         {
-                            fForUse = p;
+                            creoForUse = p;
                         }
-                        else if (!fForUse.Is64Bit && (fForUse != p))
+                        else if (!creoForUse.Is64Bit && (creoForUse != p))
                         {
                             // prefer 64bit:
-                            fForUse = p;
+                            creoForUse = p;
                         }
                     }
                 }
             }
 
-            if (fForUse == null)
+            if (creoForUse == null)
             {
                 ShowError($"There is no matching installation for Creo Parametric:\n    - XPLM Creo Parametric connector version: " + xplmConnectorVersion + $"\n\nInstalled Creo Parametric system(s):\n    - " + string.Join("\n    - ", sortedPTCFoundProducts.Values), true);
             }
@@ -541,12 +540,12 @@ namespace XPlmIntegrationCreator
             {
                 ShowError($"The entered license server '{ptcLicenseServer}' contains invalid characters.", true);
             }
-            // 1.2 test license server:
+            // test license server:
             ProcessOutput checkLicenseOutput = RunCommand(
                 "@echo off\n" +
                 "echo calling license server " + ptcLicenseServer + "...\n" +
                 @"echo." + "\n" +
-                "\"" + fForUse.Files["lmutil.exe"] + "\" lmstat -lm -c \"" + ptcLicenseServer + "\"");
+                "\"" + creoForUse.Files[PtcCreoIdent.LM_UTIL_EXE] + "\" lmstat -lm -c \"" + ptcLicenseServer + "\"");
             // Either the word "error" anywhere in lmutil's output or a nonzero exit code counts as
             // an unreachable server.
             if (((checkLicenseOutput.Result ?? "").IndexOf("error", StringComparison.InvariantCultureIgnoreCase) >= 0)
@@ -558,7 +557,7 @@ namespace XPlmIntegrationCreator
             // Add throws on a duplicate key, so this method can run only once per
             // CheckBuildConditions, which clears the dictionary first.
             variables.Add("#ptcLicenseServer#", ptcLicenseServer);
-            variables.Add("#protk_unlockFullPath#", fForUse.Files["protk_unlock.exe"]);
+            variables.Add("#protk_unlockFullPath#", creoForUse.Files[PtcCreoIdent.PRO_TK_UNLOCK_EXE]);
             variables.Add("#creoConnectorFullPath#", creoConnectorFullPath);
             variables.Add("#creoConnectorAsyncFullPath#", creoConnectorAsyncFullPath);
             variables.Add("#xplmCreoVersion#", xplmConnectorVersion);
@@ -958,11 +957,11 @@ namespace XPlmIntegrationCreator
                     {
                         // The recursive search takes the first hit, and access errors are
                         // swallowed, leaving that file unset.
-                        string[] foundUnlockProng = Directory.GetFiles(CommonFilesLocation, PRO_TK_UNLOCK_EXE, SearchOption.AllDirectories);
-                        if (foundUnlockProng.Length > 0) Files[PRO_TK_UNLOCK_EXE] = foundUnlockProng.First();
+                        string[] foundUnlockFiles = Directory.GetFiles(CommonFilesLocation, PRO_TK_UNLOCK_EXE, SearchOption.AllDirectories);
+                        if (foundUnlockFiles.Length > 0) Files[PRO_TK_UNLOCK_EXE] = foundUnlockFiles.First();
 
-                        string[] foundUnlockProngPlain = Directory.GetFiles(CommonFilesLocation, LM_UTIL_EXE, SearchOption.AllDirectories);
-                        if (foundUnlockProngPlain.Length > 0) Files[LM_UTIL_EXE] = foundUnlockProngPlain.First();
+                        string[] foundLmUtilFiles = Directory.GetFiles(CommonFilesLocation, LM_UTIL_EXE, SearchOption.AllDirectories);
+                        if (foundLmUtilFiles.Length > 0) Files[LM_UTIL_EXE] = foundLmUtilFiles.First();
                     }
                     catch (Exception)
                     {
@@ -973,12 +972,12 @@ namespace XPlmIntegrationCreator
             }
             public override string ToString()
             {
-                string ssx = "";
+                string missingFilesNote = "";
                 if (!FilesPresent)
                 {
-                    ssx = " ('protk_unlock.exe' and/or 'lmutil.exe' not found)";
+                    missingFilesNote = " ('protk_unlock.exe' and/or 'lmutil.exe' not found)";
                 }
-                return Version + " @ " + CommonFilesLocation + ssx;
+                return Version + " @ " + CommonFilesLocation + missingFilesNote;
             }
         }
     }
