@@ -296,11 +296,11 @@ Friend Module MEvent
 				' The version file is deleted whether or not the original was queued,
 				' including for outdated version files. Only a failed connection above skips
 				' the deletion.
-				Dim docExpalanationList As XPlmComDataTypes.IXPlmDocument = DeleteFileInSolidWorksPDM(newWinEXPLFile) ' ' Call PDM Pro Delete  to delete File from disk
+				Dim deleteResultDoc As XPlmComDataTypes.IXPlmDocument = DeleteFileInSolidWorksPDM(newWinEXPLFile) ' ' Call PDM Pro Delete  to delete File from disk
 				log(10, "DeleteFileInSolidWorksPDM ready")
-				If Not docExpalanationList Is Nothing AndAlso Not docExpalanationList.Children Is Nothing Then
-					log(10, "PDMPDelete returns XPLM document: " & docExpalanationList.toString(0))
-					For Each newFileDetail As XPlmComDataTypes.IXPlmDocument In docExpalanationList.Children
+				If Not deleteResultDoc Is Nothing AndAlso Not deleteResultDoc.Children Is Nothing Then
+					log(10, "PDMPDelete returns XPLM document: " & deleteResultDoc.toString(0))
+					For Each newFileDetail As XPlmComDataTypes.IXPlmDocument In deleteResultDoc.Children
 						If Not newFileDetail.ParameterList.FieldCollection.getItemByName("errormessage") Is Nothing Then
 							log(5, "Error during deletion of file")
 							' Return still runs the Finally block, so logEnd is called. No
@@ -376,10 +376,10 @@ Friend Module MEvent
 				cicxpldoc.ParameterList.FieldCollection.AddField("FileID", objectIDForVault1)
 				cicxpldoc.ParameterList.FieldCollection.AddField("FolderID", objectIDFolder)
 				cicXPlmDocumentColl.Add(cicxpldoc)
-				Dim cdmpDocuments As XPlmComDataTypes.IXPlmDocumentCollection = GetWhereUsed(getFileDetails(cicXPlmDocumentColl).Item(1).ParameterList.FieldCollection.getItemByName2("ModelFullName"))
+				Dim whereUsedDocuments As XPlmComDataTypes.IXPlmDocumentCollection = GetWhereUsed(getFileDetails(cicXPlmDocumentColl).Item(1).ParameterList.FieldCollection.getItemByName2("ModelFullName"))
 				' Any where-used hit blocks the rename by throwing the PDMP0113 message. An
 				' empty or missing result lets it proceed.
-				If Not cdmpDocuments Is Nothing AndAlso Not cdmpDocuments.Count = 0 Then
+				If Not whereUsedDocuments Is Nothing AndAlso Not whereUsedDocuments.Count = 0 Then
 
 					' File cannot be renamed since is has been used in other Creo Parametric files. 
 					Throw New Exception(xplmApp.GetMessage("PDMP0113"))

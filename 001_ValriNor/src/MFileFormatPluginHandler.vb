@@ -611,22 +611,22 @@ Module MFileFormatPluginHandler
 
                         xplmCAD.GetProperties(ModelFullNameToGet, dataStructureCollection)
                         For Each struct As CStructure In dataStructureCollection
-                            Dim structIOD As CStructure = New CStructure
+                            Dim outputStruct As CStructure = New CStructure
                             ' Output structure names carry the key as a prefix, for example
                             ' "M8@TitleBlock" or "generic@TitleBlock", while an empty key leaves
                             ' the block name alone. SetAttributsFromModelForAttribSet reads the
                             ' part before "@" back as the instance to write to.
                             If genericModelFullName.Key.Trim().Length > 0 Then
-                                structIOD.Name = (String.Format("{0}@{1}", genericModelFullName.Key, struct.Name))
+                                outputStruct.Name = (String.Format("{0}@{1}", genericModelFullName.Key, struct.Name))
                             Else
-                                structIOD.Name = struct.Name
+                                outputStruct.Name = struct.Name
                             End If
                             ' The same request collection is passed to GetProperties for every
                             ' model, so each result is cloned. A plain assignment would make all
                             ' output structures of a block share one field collection.
-                            structIOD.FieldCollection = struct.FieldCollection.clone
+                            outputStruct.FieldCollection = struct.FieldCollection.clone
 
-                            pList.StructureCollection.Add(structIOD)
+                            pList.StructureCollection.Add(outputStruct)
 
                         Next
 

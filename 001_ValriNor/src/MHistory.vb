@@ -38,11 +38,11 @@ Module MHistory
       End If
       ' This is recorded before EliminateCreoVersionFiles runs, so it reflects the state before
       ' that call. It later forces a reload even when nothing new is retrieved.
-      Dim exfirst As Boolean = False
-      Dim strSWFileXFirst As String = aDoc.ParameterList.FieldCollection.getItemByName2("ModelFullNameVersion")
-      If Not String.IsNullOrEmpty(strSWFileXFirst) Then
-        If File.Exists(strSWFileXFirst) Then
-          exfirst = True
+      Dim versionFileExisted As Boolean = False
+      Dim versionFileFullName As String = aDoc.ParameterList.FieldCollection.getItemByName2("ModelFullNameVersion")
+      If Not String.IsNullOrEmpty(versionFileFullName) Then
+        If File.Exists(versionFileFullName) Then
+          versionFileExisted = True
         End If
       End If
 
@@ -92,7 +92,7 @@ Module MHistory
               bReload = True
             Else
               log(3, "No new file retrieved from PDM")
-              If GetBoolFromStringVal(aDoc.ParameterList.FieldCollection.getItemByName2("ModelModifiedCAD")) OrElse exfirst Then
+              If GetBoolFromStringVal(aDoc.ParameterList.FieldCollection.getItemByName2("ModelModifiedCAD")) OrElse versionFileExisted Then
                 bReload = True
               End If
             End If
@@ -142,11 +142,11 @@ Module MHistory
         Return ret
       End If
 
-      Dim exfirst As Boolean = False
-      Dim strSWFileXFirst As String = aDoc.ParameterList.FieldCollection.getItemByName2("ModelFullNameVersion")
-      If Not String.IsNullOrEmpty(strSWFileXFirst) Then
-        If File.Exists(strSWFileXFirst) Then
-          exfirst = True
+      Dim versionFileExisted As Boolean = False
+      Dim versionFileFullName As String = aDoc.ParameterList.FieldCollection.getItemByName2("ModelFullNameVersion")
+      If Not String.IsNullOrEmpty(versionFileFullName) Then
+        If File.Exists(versionFileFullName) Then
+          versionFileExisted = True
         End If
       End If
 
@@ -179,7 +179,7 @@ Module MHistory
             bReload = True
           Else
             log(3, "No new file retrieved from PDM")
-            If GetBoolFromStringVal(aDoc.ParameterList.FieldCollection.getItemByName2("ModelModifiedCAD")) OrElse exfirst Then
+            If GetBoolFromStringVal(aDoc.ParameterList.FieldCollection.getItemByName2("ModelModifiedCAD")) OrElse versionFileExisted Then
               bReload = True
             End If
           End If

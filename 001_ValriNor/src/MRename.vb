@@ -781,20 +781,20 @@ Module MRename
             log(9, headdocument)
 
             ' documents for renameFile method
-            Dim vHfile_doc As CXPlmDocument = New CXPlmDocument
-            vHfile_doc.ParameterList = New CParameterList
-            Dim vHfile_doc_CFieldCollection As CFieldCollection = New CFieldCollection
-            vHfile_doc_CFieldCollection.AddField("ModelFullName", sourcefile)
-            vHfile_doc_CFieldCollection.AddField("NewName", destfile)
-            vHfile_doc.ParameterList.FieldCollection = vHfile_doc_CFieldCollection
+            Dim renameInputDoc As CXPlmDocument = New CXPlmDocument
+            renameInputDoc.ParameterList = New CParameterList
+            Dim renameInputFields As CFieldCollection = New CFieldCollection
+            renameInputFields.AddField("ModelFullName", sourcefile)
+            renameInputFields.AddField("NewName", destfile)
+            renameInputDoc.ParameterList.FieldCollection = renameInputFields
 
-            Dim renameFilefile_doc As CXPlmDocument = New CXPlmDocument
-            renameFilefile_doc.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "renameFile", vHfile_doc)
+            Dim renameFileDoc As CXPlmDocument = New CXPlmDocument
+            renameFileDoc.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "renameFile", renameInputDoc)
             If headdocument.Children Is Nothing Then headdocument.Children = New CXPlmDocumentCollection
-            headdocument.Children.Add(renameFilefile_doc)
+            headdocument.Children.Add(renameFileDoc)
 
             log(9, "CHILDDOCUMENT of renameFiles")
-            log(9, renameFilefile_doc)
+            log(9, renameFileDoc)
 
             RenameInSolidWorksPDM = xplmPLM.InvokeMethod(headdocument)
 

@@ -403,7 +403,7 @@ Public Module MSave
                 ElseIf aDocument.Children IsNot Nothing AndAlso aDocument.Children.Count > 0 Then
                     ' Children are deduplicated per parent by upper-cased ModelName, so each child
                     ' model is referenced once even if placed several times.
-                    Dim reltionHandling As Hashtable = New Hashtable()
+                    Dim relationHandling As Hashtable = New Hashtable()
                     Dim parentParameterList As XPlmComDataTypes.IParameterList = New XPlmComDataTypes.CParameterList
                     parentParameterList.FieldCollection.AddField("ModelFullName", aDocument.ParameterList.FieldCollection.getItemByName2("ModelFullName"))
                     ' The parent is sent with an empty ModelQuantity; only children carry real
@@ -427,7 +427,7 @@ Public Module MSave
                         Dim childModelName As String = aChild.ParameterList.FieldCollection.getItemByName2("ModelName")
                         Dim childModelFullName As String = aChild.ParameterList.FieldCollection.getItemByName2("ModelFullName")
                         Dim resultChildPLMdocument As XPlmComDataTypes.IXPlmDocument = aChild
-                        If reltionHandling.ContainsKey(childModelName.ToUpper) Then
+                        If relationHandling.ContainsKey(childModelName.ToUpper) Then
                             log(g_LogLevel_Debug, $"Child ""{childModelFullName}"" already added as relation")
                         Else
                             ' A member child is replaced by the document at index 1 of its
@@ -454,7 +454,7 @@ Public Module MSave
                             parentRefDoc.Children.Add(refDoc)
                             ' The key is stored only after the reference is built, so a skipped
                             ' member child does not block a later child with the same name.
-                            reltionHandling.Add(childModelName.ToUpper, resultChildPLMdocument)
+                            relationHandling.Add(childModelName.ToUpper, resultChildPLMdocument)
                         End If
                     Next
                     If updateReferenceIndocument.Children Is Nothing Then
