@@ -40,7 +40,7 @@ Module MAccess
             filterTraverse = New CTraverseOptions()
             PrepareCustomPropertiesTraverseFilter(filterTraverse)
 
-            Dim xplmDoc As IXPlmDocument = CType(xplmCAD, ICreoParametric).GetDocument(modelFullname, filterTraverse)
+            Dim xplmDoc As IXPlmDocument = xplmCAD.GetDocument(modelFullname, filterTraverse)
 
             'get configuration specific data from document
             If GetBoolFromStringVal(xplmDoc.ParameterList.FieldCollection.getItemByName2("ModelMember")) = True Then

@@ -1403,7 +1403,7 @@ Module MUtilities
         Try
             logStart(7)
             If Not String.IsNullOrEmpty(modelFullName) Then
-                CType(xplmCAD, ICreoParametric).ActivateWindow(modelFullName)
+                xplmCAD.ActivateWindow(modelFullName)
             End If
         Catch ex As Exception
 
@@ -1416,7 +1416,7 @@ Module MUtilities
         Try
             logStart(7)
             ' Unlike ActivateCreoParametricWindow, failures here go to errorhandler.
-            CType(xplmCAD, ICreoParametric).ActivateWindow("")
+            xplmCAD.ActivateWindow("")
         Catch ex As Exception
             errorhandler(exception:=ex)
         Finally
@@ -2522,7 +2522,7 @@ Module MUtilities
 
         'Call Traverse Model
 
-        Return CType(xplmCAD, ICreoParametric).TraverseModel(mfn, strData)
+        Return xplmCAD.TraverseModel(mfn, strData)
     End Function
 
     ''' <summary>
@@ -2857,7 +2857,7 @@ Module MUtilities
             Dim activeDoc As IXPlmDocument
             Dim traverseOptions As XPlmComDataTypes.CTraverseOptions = New XPlmComDataTypes.CTraverseOptions
             PrepareCustomPropertiesTraverseFilter(traverseOptions)
-            activeDoc = CType(xplmCAD, ICreoParametric).GetDocument(modelFullName, traverseOptions)
+            activeDoc = xplmCAD.GetDocument(modelFullName, traverseOptions)
             If activeDoc Is Nothing OrElse activeDoc.ParameterList Is Nothing OrElse activeDoc.ParameterList.FieldCollection Is Nothing Then
                 Return Nothing
             Else
@@ -3054,7 +3054,7 @@ Module MUtilities
             Dim fullfilename As String = aDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
             Dim modelGenericName As String = aDoc.ParameterList.FieldCollection.getItemByName2("ModelGenericName")
 
-            Dim openDocuments As XPlmComDataTypes.IFieldCollection = CType(xplmCAD, ICreoParametric).GetOpenDocuments("")
+            Dim openDocuments As XPlmComDataTypes.IFieldCollection = xplmCAD.GetOpenDocuments("")
             If Not openDocuments Is Nothing AndAlso openDocuments.Count > 1 Then
                 log(10, "Number of open documents: " & openDocuments.Count.ToString)
                 Dim iCount As Integer = 0
@@ -3094,7 +3094,7 @@ Module MUtilities
     Public Sub deleteThisObject(mfn As String)
         Try
             logStart(10)
-            Dim myColl As XPlmComDataTypes.IFieldCollection = CType(xplmCAD, ICreoParametric).GetOpenDocuments("")
+            Dim myColl As XPlmComDataTypes.IFieldCollection = xplmCAD.GetOpenDocuments("")
             If Not myColl Is Nothing AndAlso myColl.Count > 0 Then
                 Dim fieldcollEraseAll As XPlmComDataTypes.CFieldCollection = New XPlmComDataTypes.CFieldCollection
                 fieldcollEraseAll.AddField("EraseAll", "1")
@@ -3105,7 +3105,7 @@ Module MUtilities
                     If stringEqualsIgnoreCase(mfn, modelFullname) Then
                         log(10, "Erase " & modelFullname & " from Creo Parametric")
                         Try
-                            CType(xplmCAD, ICreoParametric).Erase(modelFullname, fieldcollEraseAll)
+                            xplmCAD.Erase(modelFullname, fieldcollEraseAll)
                             ' Leaves after the first success; a failed erase lets the next entry
                             ' with the same name be tried.
                             Exit For
@@ -3133,7 +3133,7 @@ Module MUtilities
     Public Sub deleteAllCadData()
         Try
             logStart(10)
-            Dim myColl As XPlmComDataTypes.IFieldCollection = CType(xplmCAD, ICreoParametric).GetOpenDocuments("")
+            Dim myColl As XPlmComDataTypes.IFieldCollection = xplmCAD.GetOpenDocuments("")
             If Not myColl Is Nothing AndAlso myColl.Count > 0 Then
                 Dim fieldcollEraseAll As XPlmComDataTypes.CFieldCollection = New XPlmComDataTypes.CFieldCollection
                 fieldcollEraseAll.AddField("EraseAll", "1")
@@ -3143,7 +3143,7 @@ Module MUtilities
 
                     log(10, "Erase " & modelFullname & " from Creo Parametric")
                     Try
-                        CType(xplmCAD, ICreoParametric).Erase(modelFullname, fieldcollEraseAll)
+                        xplmCAD.Erase(modelFullname, fieldcollEraseAll)
                     Catch ex As Exception
                         log(10, "Erasing failed with Exception " & ex.ToString)
                     End Try
