@@ -677,7 +677,7 @@ Public Class CMainModule
     Sub PostSaveAllHandler(ByRef pInput As XPlmComDataTypes.CXPlmDocument, ByRef pOutput As XPlmComDataTypes.CXPlmDocument)
         Try
             logStart()
-            log(1, "PostSaveAllHandler not yet implemented.")
+            log(g_LogLevel_Production, "PostSaveAllHandler not yet implemented.")
         Catch ex As Exception
             errorhandler(ex)
             Exit Sub
@@ -1053,7 +1053,7 @@ Public Class CMainModule
                     EdmCmdData = CType(f.Value, XPlmComDataTypes.ITable)
                 End If
             Else
-                log(5, "Input data for conversion are undefined")
+                log(g_LogLevel_BugTracing, "Input data for conversion are undefined")
             End If
 
             If EdmCmdData IsNot Nothing AndAlso EdmCmdData.FieldCollectionTable IsNot Nothing Then
@@ -1078,18 +1078,18 @@ Public Class CMainModule
                                 result = True
                             Else
                                 errorMessage = fullFilename & ": " & GetResourceText("0092", "PDMP") & ": " & res
-                                log(5, errorMessage)
+                                log(g_LogLevel_BugTracing, errorMessage)
                                 setErrorMessageToGlobalSource(errorMessage)
                             End If
                         Catch ex As Exception
                             errorMessage = fullFilename & ": " & GetResourceText("0092", "PDMP") & ": " & ex.Message
-                            log(5, errorMessage)
+                            log(g_LogLevel_BugTracing, errorMessage)
                             setErrorMessageToGlobalSource(errorMessage)
                         End Try
                     End If
                 Next
             Else
-                log(5, "Input table for conversion is undefined")
+                log(g_LogLevel_BugTracing, "Input table for conversion is undefined")
             End If
         Catch ex As Exception
             errorMessage = GetResourceText("0092", "PDMP") & ex.Message
@@ -1380,7 +1380,7 @@ Public Class CMainModule
 
             ' Used only for the log line below; nothing else reads it.
             Dim ctx As String = System.Diagnostics.Process.GetCurrentProcess.MainModule.ModuleName ' get the name of the caller (client/server)
-            log(5, "Context of caller: " + ctx)
+            log(g_LogLevel_BugTracing, "Context of caller: " + ctx)
 
             ' create project_name, full_source_path combination and throw away older files
             Dim highestFileList As New Dictionary(Of String, String)

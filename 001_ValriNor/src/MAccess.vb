@@ -150,7 +150,7 @@ Module MAccess
             Dim xplmDoc As IXPlmDocument = getActiveDocumentIfFileIsStoredInVault(modelName)
 
             If xplmDoc Is Nothing Then
-                log(1, "No active document or file not stored in SOLIDWORKS PDMP.")
+                log(g_LogLevel_Production, "No active document or file not stored in SOLIDWORKS PDMP.")
                 ActivateCreoParametricWindow(modelName)
                 Exit Function
             End If
@@ -290,7 +290,7 @@ Module MAccess
             Dim xplmDoc As IXPlmDocument = getActiveDocumentIfFileIsStoredInVault(modelName)
 
             If xplmDoc Is Nothing Then
-                log(1, "No active document or file not stored in SOLIDWORKS PDMP.")
+                log(g_LogLevel_Production, "No active document or file not stored in SOLIDWORKS PDMP.")
                 ActivateCreoParametricWindow(modelName)
                 Exit Function
             End If
@@ -405,7 +405,7 @@ Module MAccess
         isCheckedOut = False
 
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
 
             If Not aDoc Is Nothing Then
                 If Not String.IsNullOrEmpty(aDoc.ParameterList.FieldCollection.getItemByName2("mbsLockUser")) Then
@@ -413,9 +413,9 @@ Module MAccess
                 End If
             End If
             If isCheckedOut Then
-                log(5, "Object is checked out!")
+                log(g_LogLevel_BugTracing, "Object is checked out!")
             Else
-                log(5, "Object is not checked out!")
+                log(g_LogLevel_BugTracing, "Object is not checked out!")
             End If
 
         Catch ex As Exception
@@ -423,7 +423,7 @@ Module MAccess
             errorhandler(ex)
             Throw
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Function
 
@@ -431,7 +431,7 @@ Module MAccess
         isCheckedOutByUser = False
 
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
 
             If Not aDoc Is Nothing Then
                 With aDoc.ParameterList.FieldCollection
@@ -476,9 +476,9 @@ Module MAccess
                 End With
 
                 If isCheckedOutByUser Then
-                    log(5, "Object is checked out by current user!")
+                    log(g_LogLevel_BugTracing, "Object is checked out by current user!")
                 Else
-                    log(5, "Object is not checked out by current user!")
+                    log(g_LogLevel_BugTracing, "Object is not checked out by current user!")
                 End If
 
             End If
@@ -489,7 +489,7 @@ Module MAccess
             errorhandler(ex)
             Throw
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Function
 

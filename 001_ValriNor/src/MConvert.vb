@@ -31,11 +31,11 @@ Module MConvert
       'Reconnect to PLM if we're not connected
       connect(modelFullName)
 
-      log(5, "Load object into Creo Parametric")
+      log(g_LogLevel_BugTracing, "Load object into Creo Parametric")
       OpenFile(modelFullName)
-      log(5, "Object into Creo Parametric laoded")
+      log(g_LogLevel_BugTracing, "Object into Creo Parametric laoded")
 
-      log(5, "Converting starts ...")
+      log(g_LogLevel_BugTracing, "Converting starts ...")
 
       Dim oOptions As IFieldCollection = New CFieldCollection
       ' The comparison is case-sensitive, so only "PDF" gets options. The options come as
@@ -58,9 +58,9 @@ Module MConvert
       Dim savedFiles As IXPlmDocumentCollection = creoParametric.SaveAsViewFile(modelFullName, targetFormat, oOptions)
       ' An empty collection of saved files is reported as a failed conversion.
       If savedFiles.Count > 0 Then
-        log(5, "Converting finished successfully")
+        log(g_LogLevel_BugTracing, "Converting finished successfully")
       Else
-        log(5, "Converting failed")
+        log(g_LogLevel_BugTracing, "Converting failed")
         Return GetResourceText("0093", "PDMP")
       End If
 

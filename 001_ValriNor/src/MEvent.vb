@@ -142,46 +142,46 @@ Friend Module MEvent
 	End Function
 
 	Public Sub MenuAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'Menu' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'Menu' gets executed")
 
 	End Sub
 
 	Public Sub SerialNoAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'SerialNo' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'SerialNo' gets executed")
 
 	End Sub
 
 	Public Sub PreLockAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreLock' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreLock' gets executed")
 
 	End Sub
 
 	Public Sub PostLockAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostLock' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostLock' gets executed")
 	End Sub
 
 	Public Sub PreUnlockAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreUnlock' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreUnlock' gets executed")
 	End Sub
 
 	Public Sub PostUnlockAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostUnlock' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostUnlock' gets executed")
 	End Sub
 
 	Public Sub PreUndoLockAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreUndoLock' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreUndoLock' gets executed")
 	End Sub
 
 	Public Sub PostUndoLockAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostUndoLock' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostUndoLock' gets executed")
 
 	End Sub
 
 	Public Sub PreStateAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreState' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreState' gets executed")
 	End Sub
 	Public Sub PostStateAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostState' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostState' gets executed")
 	End Sub
 	''' <summary>
 	''' Outdated version files are ignored. Otherwise, when both paths are version files, the
@@ -190,10 +190,10 @@ Friend Module MEvent
 	Public Sub PreAddAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection, ByVal allselectedFiles As XPlmComDataTypes.IFieldCollectionTable, ByVal outdatedVersionFile As Boolean)
 		Try
 			logStart(4)
-			log(5, "Event 'PreAdd' gets executed")
+			log(g_LogLevel_BugTracing, "Event 'PreAdd' gets executed")
 			' The original must not be overwritten from an outdated version.
 			If outdatedVersionFile Then
-				log(5, "Outdated version file: No action")
+				log(g_LogLevel_BugTracing, "Outdated version file: No action")
 				Exit Sub
 			End If
 			Dim oldPDMFile As String = pInputFieldColl.getItemByName2("mbsStrData2")   ' backend file of old  version (added to PDM)
@@ -202,32 +202,32 @@ Friend Module MEvent
 			' passes through untouched.
 			If IsCreoVersionFile(oldPDMFile) AndAlso IsCreoVersionFile(newWinEXPLFile) Then
 				' Both are Creo Parametric version files
-				log(5, "PreAdd: Creo Parametric version file found")
+				log(g_LogLevel_BugTracing, "PreAdd: Creo Parametric version file found")
 				Dim sourceNewWinEXPLFile As String = removeVersionExtension(newWinEXPLFile)
 				If File.Exists(sourceNewWinEXPLFile) Then
 					' Source file exist (not deleted)
 					If (File.GetAttributes(sourceNewWinEXPLFile) And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
-						log(5, "PreAdd: Cannot overwrite file since it is read-only")
+						log(g_LogLevel_BugTracing, "PreAdd: Cannot overwrite file since it is read-only")
 						' Overwriting source file with read-only attribute fails.
 						' The file is not saved now and the user is not informed.
 					Else
-						log(5, "PreAdd: Overwriting file")
+						log(g_LogLevel_BugTracing, "PreAdd: Overwriting file")
 						' Overwriting is allowed, so the vault version content replaces the
 						' existing original on disk.
 						File.Copy(oldPDMFile, sourceNewWinEXPLFile, True)
-						log(5, "PreAdd: Overwriting file done")
+						log(g_LogLevel_BugTracing, "PreAdd: Overwriting file done")
 					End If
 				Else
 					' Source file doesn't exist (was deleted)
 					Dim sourceOldPDMFile As String = removeVersionExtension(oldPDMFile)
 					If nonVersionedFileIsSelectedToo(sourceOldPDMFile, allselectedFiles) Then
 						' If the non-versioned file  is selected too in the Explorer the not versioned file is overwritten
-						log(5, "PreAdd: Overwrite source non-versioned file with version file")
+						log(g_LogLevel_BugTracing, "PreAdd: Overwrite source non-versioned file with version file")
 						' The original has been deleted, so its path comes from the vault
 						' version file. It is restored only when the user selected it in the
 						' same add.
 						File.Copy(oldPDMFile, sourceOldPDMFile, True)
-						log(5, "PreAdd: Source non-versioned file overwritten with version file")
+						log(g_LogLevel_BugTracing, "PreAdd: Source non-versioned file overwritten with version file")
 					End If
 				End If
 
@@ -246,21 +246,21 @@ Friend Module MEvent
 	Public Sub PostAddAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection, ByVal allselectedFiles As XPlmComDataTypes.IFieldCollectionTable, ByVal outdatedVersionFile As Boolean, ByVal filesToAddDictionary As Dictionary(Of String, String))
 		Try
 			logStart(4)
-			log(5, "Event 'PostAdd' gets executed")
+			log(g_LogLevel_BugTracing, "Event 'PostAdd' gets executed")
 			Dim oldPDMFile As String = pInputFieldColl.getItemByName2("mbsStrData2")   ' backend file of old  version (added to PDM)
 			Dim newWinEXPLFile As String = pInputFieldColl.getItemByName2("mbsStrData1") ' windows explorer  file (actual added from previous lock)
 			If IsCreoVersionFile(oldPDMFile) AndAlso IsCreoVersionFile(newWinEXPLFile) Then
 				' Both are Creo Parametric version files
-				log(5, "PostAdd: Creo Parametric version file found")
+				log(g_LogLevel_BugTracing, "PostAdd: Creo Parametric version file found")
 
 				' An outdated file is not queued, but it is still deleted below.
 				If outdatedVersionFile Then
-					log(5, "PostAdd: Outdated version file: No action in PDM")
+					log(g_LogLevel_BugTracing, "PostAdd: Outdated version file: No action in PDM")
 				Else
 					' When the original is selected too, PreAdd has already restored it and it
 					' is added by the same step, so it is not queued again.
 					If nonVersionedFileIsSelectedToo(removeVersionExtension(oldPDMFile), allselectedFiles) Then
-						log(5, "PostAdd: No action: The non-versioned file is selected too in the Explorer")
+						log(g_LogLevel_BugTracing, "PostAdd: No action: The non-versioned file is selected too in the Explorer")
 					Else
 						Dim nonVersionedFileName As String = removeVersionExtension(newWinEXPLFile)
 						' Leaving here also skips deleting the version file below, so that
@@ -276,10 +276,10 @@ Friend Module MEvent
 							' file  was not add to pdm
 							If Not filesToAddDictionary.ContainsKey(oldPDMFile) Then
 
-								log(5, "PostAdd: Add file to the list for bulk call to Add Files")
+								log(g_LogLevel_BugTracing, "PostAdd: Add file to the list for bulk call to Add Files")
 								filesToAddDictionary.Add(oldPDMFile, nonVersionedFileName)
 							End If
-							log(5, "PostAdd: Add ")
+							log(g_LogLevel_BugTracing, "PostAdd: Add ")
 
 						Else
 							' file is already added to PDM vault
@@ -292,7 +292,7 @@ Friend Module MEvent
 				End If
 				' Delete creo Parametric version file.
 				' PDM deletes the file from  file system although tyhe file is linked to a new vault
-				log(5, "Delete creo Parametric version file " & newWinEXPLFile)
+				log(g_LogLevel_BugTracing, "Delete creo Parametric version file " & newWinEXPLFile)
 				' The version file is deleted whether or not the original was queued,
 				' including for outdated version files. Only a failed connection above skips
 				' the deletion.
@@ -302,14 +302,14 @@ Friend Module MEvent
 					log(10, "PDMPDelete returns XPLM document: " & deleteResultDoc.toString(0))
 					For Each newFileDetail As XPlmComDataTypes.IXPlmDocument In deleteResultDoc.Children
 						If Not newFileDetail.ParameterList.FieldCollection.getItemByName("errormessage") Is Nothing Then
-							log(5, "Error during deletion of file")
+							log(g_LogLevel_BugTracing, "Error during deletion of file")
 							' Return still runs the Finally block, so logEnd is called. No
 							' exception is raised, so the caller cannot tell that the deletion
 							' failed.
 							Return
 						End If
 					Next
-					log(5, "Deletion done")
+					log(g_LogLevel_BugTracing, "Deletion done")
 				Else
 					log(10, "PDMPDelete returns empty XPLM document.")
 				End If
@@ -324,11 +324,11 @@ Friend Module MEvent
 	End Sub
 
 	Public Sub PreDeleteAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreDelete' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreDelete' gets executed")
 	End Sub
 
 	Public Sub PostDeleteAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostDelete' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostDelete' gets executed")
 	End Sub
 
 	Public Sub PreRenameAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection, ByVal vault As String)
@@ -404,7 +404,7 @@ Friend Module MEvent
 		Try
 			logStart(4)
 
-			log(5, "Event 'PostRename' gets executed")
+			log(g_LogLevel_BugTracing, "Event 'PostRename' gets executed")
 
 
 		Catch ex As Exception
@@ -416,152 +416,152 @@ Friend Module MEvent
 
 
 	Public Sub PreShareAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreShare' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreShare' gets executed")
 	End Sub
 
 	Public Sub PostShareAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostShare' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostShare' gets executed")
 	End Sub
 
 	Public Sub PreCopyAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreCopy' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreCopy' gets executed")
 	End Sub
 
 	Public Sub PostCopyAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostCopy' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostCopy' gets executed")
 	End Sub
 
 	Public Sub PreMoveAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection, ByVal vault As String)
-		log(5, "Event 'PreMove' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreMove' gets executed")
 
 	End Sub
 
 	Public Sub PostMoveAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostMove' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostMove' gets executed")
 	End Sub
 
 	Public Sub InstallAddinAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'InstallAddinAction' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'InstallAddinAction' gets executed")
 	End Sub
 
 	Public Sub UninstallAddinAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'UninstallAddin' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'UninstallAddin' gets executed")
 	End Sub
 
 	Public Sub PreGetAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreGet' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreGet' gets executed")
 	End Sub
 
 	Public Sub PostGetAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostGet' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostGet' gets executed")
 	End Sub
 
 	Public Sub PreAddFolderAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreAddFolder' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreAddFolder' gets executed")
 	End Sub
 
 	Public Sub PostAddFolderAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostAddFolder' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostAddFolder' gets executed")
 	End Sub
 
 	Public Sub PreDeleteFolderAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreDeleteFolder' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreDeleteFolder' gets executed")
 	End Sub
 
 	Public Sub PostDeleteFolderAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostDeleteFolder' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostDeleteFolder' gets executed")
 	End Sub
 
 	Public Sub PreRenameFolderAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreRenameFolder' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreRenameFolder' gets executed")
 	End Sub
 
 	Public Sub PostRenameFolderAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostRenameFolder' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostRenameFolder' gets executed")
 	End Sub
 
 	Public Sub PreMoveFolderAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreMoveFolder' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreMoveFolder' gets executed")
 	End Sub
 
 	Public Sub PostMoveFolderAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostMoveFolder' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostMoveFolder' gets executed")
 	End Sub
 
 	Public Sub PreCopyFolderAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreCopyFolder' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreCopyFolder' gets executed")
 	End Sub
 
 	Public Sub PostCopyFolderAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostCopyFolder' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostCopyFolder' gets executed")
 	End Sub
 
 	Public Sub CardButtonAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'CardButton' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'CardButton' gets executed")
 	End Sub
 
 	Public Sub CardInputAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'CardInput' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'CardInput' gets executed")
 	End Sub
 
 	Public Sub CardListSrcAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'CardListSrc' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'CardListSrc' gets executed")
 	End Sub
 
 	Public Sub TaskSetupAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'TaskSetupAction' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'TaskSetupAction' gets executed")
 	End Sub
 
 	Public Sub TaskSetupButtonAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'TaskSetupButton' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'TaskSetupButton' gets executed")
 	End Sub
 
 	Public Sub TaskDetailsAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'TaskDetails' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'TaskDetails' gets executed")
 	End Sub
 
 	Public Sub TaskRunAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'TaskRun' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'TaskRun' gets executed")
 	End Sub
 
 	Public Sub TaskLaunchAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'TaskLaunch' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'TaskLaunch' gets executed")
 	End Sub
 
 	Public Sub TaskLaunchButtonAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'TaskLaunchButton' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'TaskLaunchButton' gets executed")
 	End Sub
 
 	Public Sub PreLabelAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreLabel' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreLabel' gets executed")
 	End Sub
 
 	Public Sub PostLabelAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostLabel' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostLabel' gets executed")
 	End Sub
 
 	Public Sub PreLabelDeleteAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreLabelDelete' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreLabelDelete' gets executed")
 	End Sub
 
 	Public Sub PostLabelDeleteAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostLabelDelete' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostLabelDelete' gets executed")
 	End Sub
 
 	Public Sub PreLabelModifyAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreLabelModify' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreLabelModify' gets executed")
 	End Sub
 
 	Public Sub PostLabelModifyAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostLabelModify' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostLabelModify' gets executed")
 	End Sub
 
 	Public Sub PreLabelAddItemAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PreLabelAddItem' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PreLabelAddItem' gets executed")
 	End Sub
 
 	Public Sub PostLabelAddItemAction(ByVal pInputFieldColl As XPlmComDataTypes.IFieldCollection)
-		log(5, "Event 'PostLabelAddItem' gets executed")
+		log(g_LogLevel_BugTracing, "Event 'PostLabelAddItem' gets executed")
 	End Sub
 
 	''' <summary>

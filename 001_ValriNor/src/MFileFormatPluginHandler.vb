@@ -916,11 +916,11 @@ Module MFileFormatPluginHandler
             ' Store traversed information in buffer global
             Dim iRoot As IXPlmDocument = DoTraverseModel(ModelFullName, TraverseMode.Full)
             If iRoot Is Nothing Then
-                log(5, "TraverseModel produced Nothing")
+                log(g_LogLevel_BugTracing, "TraverseModel produced Nothing")
                 ' The Catch below publishes an empty list for this case.
                 Throw New ApplicationException(GetResourceText("0037", ""))
             End If
-            log(5, "TraverseModel finished")
+            log(g_LogLevel_BugTracing, "TraverseModel finished")
 
             If Not connect(ModelFullName) Then Exit Sub
 
@@ -934,7 +934,7 @@ Module MFileFormatPluginHandler
                 CacheField = "false"
             End If
             adaptTraverseModelResult(iRoot, CacheField, True)
-            log(5, "Caching field Is added")
+            log(g_LogLevel_BugTracing, "Caching field Is added")
 
             If Not iRoot Is Nothing Then
                 Dim pList As IParameterList = New CParameterList
@@ -1468,7 +1468,7 @@ Module MFileFormatPluginHandler
                 log(6, "TraverseModel produced Nothing")
                 Throw New ApplicationException(GetResourceText("0037", ""))
             End If
-            log(8, "TraverseModel finished")
+            log(g_LogLevel_Debug, "TraverseModel finished")
             Return iRoot
         Catch ex As Exception
             errorhandler(ex)

@@ -27,7 +27,7 @@ Module MHistory
       End If
       Dim aDoc As IXPlmDocument = getActiveDocumentIfFileIsStoredInVault(modelFullName)
       If aDoc Is Nothing Then
-        log(1, "No active document or file not stored in SOLIDWORKS PDMP.")
+        log(g_LogLevel_Production, "No active document or file not stored in SOLIDWORKS PDMP.")
         ActivateCreoParametricWindow(modelFullName)
         Return False
       End If
@@ -132,7 +132,7 @@ Module MHistory
       End If
       Dim aDoc As IXPlmDocument = getActiveDocumentIfFileIsStoredInVault(modelFullName)
       If aDoc Is Nothing Then
-        log(1, "No active document or file not stored in SOLIDWORKS PDMP.")
+        log(g_LogLevel_Production, "No active document or file not stored in SOLIDWORKS PDMP.")
         ActivateCreoParametricWindow(modelFullName)
         Return False
       End If
@@ -227,7 +227,7 @@ Module MHistory
   Private Function pdmpGetVersion(iRoot As IXPlmDocument, getVersionTransaction As String) As IXPlmDocument
     Dim ret As IXPlmDocument = Nothing
     Try
-      logStart(5)
+      logStart(g_LogLevel_BugTracing)
       ' get version transaction
       Dim headDocument As IXPlmDocument = New XPlmComDataTypes.CXPlmDocument
       headDocument.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, getVersionTransaction, Nothing)
@@ -259,7 +259,7 @@ Module MHistory
     Catch ex As Exception
       errorhandler(ex)
     Finally
-      logEnd(5)
+      logEnd(g_LogLevel_BugTracing)
     End Try
     Return ret
   End Function
@@ -271,7 +271,7 @@ Module MHistory
   Private Function showHistory(iRoot As IXPlmDocument) As IXPlmDocument
     Dim ret As IXPlmDocument = Nothing
     Try
-      logStart(5)
+      logStart(g_LogLevel_BugTracing)
       Dim headDocument As IXPlmDocument = New XPlmComDataTypes.CXPlmDocument
       headDocument.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "showHistories", Nothing)
       If headDocument.ParameterList Is Nothing Then
@@ -300,7 +300,7 @@ Module MHistory
     Catch ex As Exception
       errorhandler(ex)
     Finally
-      logEnd(5)
+      logEnd(g_LogLevel_BugTracing)
     End Try
     Return ret
   End Function

@@ -15,17 +15,17 @@ Module MLoad
       Dim input As IXPlmDocument = New XPlmComDataTypes.CXPlmDocument
       ' A Nothing name throws here; the exception is handled and False is returned.
       If modelFullName.Trim.Length = 0 Then
-        log(5, "ModelFullName not provided. Browse for file..")
+        log(g_LogLevel_BugTracing, "ModelFullName not provided. Browse for file..")
 
         'Try to get the active workspace dir
         Dim workingDir As String = xplmCAD.GetWorkingDirectory()
         If String.IsNullOrEmpty(workingDir) Then
-          log(5, "Connect without parameter.")
+          log(g_LogLevel_BugTracing, "Connect without parameter.")
           If Not connect(Nothing) Then
             Return False
           End If
         Else
-          log(5, "Connect with parameter 'WorkingDir' = " & workingDir & ".")
+          log(g_LogLevel_BugTracing, "Connect with parameter 'WorkingDir' = " & workingDir & ".")
           If Not connect(workingDir) Then
             Return False
           End If

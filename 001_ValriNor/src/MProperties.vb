@@ -53,8 +53,8 @@ Module MProperties
                     If document.ParameterList Is Nothing Then
                         Return False
                     Else
-                        log(5, "HEADDOCUMENT")
-                        log(5, document)
+                        log(g_LogLevel_BugTracing, "HEADDOCUMENT")
+                        log(g_LogLevel_BugTracing, document)
                         Dim child As IXPlmDocument
                         child = New CXPlmDocument
                         child.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "showFileCard", activeDocument)
@@ -64,13 +64,13 @@ Module MProperties
                             document.Children = New CXPlmDocumentCollection
                         End If
                         document.Children.Add(child)
-                        log(5, "CHILDDOCUMENT")
-                        log(5, child)
+                        log(g_LogLevel_BugTracing, "CHILDDOCUMENT")
+                        log(g_LogLevel_BugTracing, child)
                         ' The result is only logged; the function returns True whatever it
                         ' contains.
                         result = xplmPLM.InvokeMethod(document)
-                        log(5, "OUTPUT")
-                        log(5, result)
+                        log(g_LogLevel_BugTracing, "OUTPUT")
+                        log(g_LogLevel_BugTracing, result)
                         ActivateCreoParametricWindow(fullName)
                         Return True
                     End If
@@ -106,7 +106,7 @@ Module MProperties
 
             Dim activeDocument As IXPlmDocument = getActiveDocumentIfFileIsStoredInVault(fullName)
             If activeDocument Is Nothing Then
-                log(1, "No active document or file not stored in SOLIDWORKS PDMP.")
+                log(g_LogLevel_Production, "No active document or file not stored in SOLIDWORKS PDMP.")
             Else
                 If Not (connect(activeDocument.ParameterList.FieldCollection.getItemByName2("ModelFullName"))) Then
                     Return False
@@ -168,10 +168,10 @@ Module MProperties
                 .Name = "SOLIDWORKS PDM Properties"
             }
             pStructureCollection.Add(pStructure)
-            log(8, String.Format("Setting {0} Creo Parametric Properties", iFieldCollection.Count))
+            log(g_LogLevel_Debug, String.Format("Setting {0} Creo Parametric Properties", iFieldCollection.Count))
             xplmCAD.SetProperties(modelFullName, pStructureCollection)
 
-            log(8, "Setting Creo Parametric Properties was successful")
+            log(g_LogLevel_Debug, "Setting Creo Parametric Properties was successful")
 
         Catch ex As Exception
             errorhandler(ex)
@@ -194,7 +194,7 @@ Module MProperties
                 .Name = "SOLIDWORKS PDM Properties"
             }
             pStructureCollection.Add(pStructure)
-            log(5, "Getting Creo Parametric Properties")
+            log(g_LogLevel_BugTracing, "Getting Creo Parametric Properties")
             xplmCAD.GetProperties(modelFullName, pStructureCollection)
             Return pStructureCollection
         Catch ex As Exception
@@ -210,7 +210,7 @@ Module MProperties
         ' was handled.
         reportResult = True
         Try
-            logStart(8)
+            logStart(g_LogLevel_Debug)
             Dim iStructure As IStructure
             iStructure = pStructureCollection.getItemByName("SOLIDWORKS PDM Properties")
             ' Reports when the structure holds one or more fields; otherwise the failure is
@@ -236,7 +236,7 @@ Module MProperties
         Catch ex As Exception
             errorhandler(ex)
         Finally
-            logEnd(8)
+            logEnd(g_LogLevel_Debug)
         End Try
     End Function
 

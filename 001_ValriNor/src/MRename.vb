@@ -851,9 +851,9 @@ Module MRename
 
             End If
 
-            log(5, "CAD Rename starts now")
+            log(g_LogLevel_BugTracing, "CAD Rename starts now")
             xplmCAD.Rename(modelFullName, newModelPath, True)
-            log(5, "File is renamed from " & modelFullName & " to " & newModelPath)
+            log(g_LogLevel_BugTracing, "File is renamed from " & modelFullName & " to " & newModelPath)
             EliminateCreoVersionFiles(newModelPath, True)
             result = True
 

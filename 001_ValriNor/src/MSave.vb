@@ -149,7 +149,7 @@ Public Module MSave
     Private Function DetectFileInVaultAndAddItIfFound(ByVal vault As String, ByVal destModelName As String, ByVal origModelFullName As String) As Boolean
         DetectFileInVaultAndAddItIfFound = False
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
             ' The pattern is the destination name plus any extension, so versioned files match
             ' too.
             Dim searchFile As String = FindFileInVault(vault, destModelName + ".*", origModelFullName)
@@ -169,14 +169,14 @@ Public Module MSave
             errorhandler(ex)
             Return False
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Function
 
     Private Function AddCopiedFileToVault(ByRef modelFullName As String) As Boolean
         AddCopiedFileToVault = False
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
             Dim aPlmDoc As XPlmComDataTypes.IXPlmDocument = New XPlmComDataTypes.CXPlmDocument
             Dim apl As XPlmComDataTypes.IParameterList = New XPlmComDataTypes.CParameterList
             Dim afc As XPlmComDataTypes.IFieldCollection = New XPlmComDataTypes.CFieldCollection
@@ -217,7 +217,7 @@ Public Module MSave
         Catch ex As Exception
             errorhandler(ex)
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Function
 

@@ -46,15 +46,15 @@ Module MUtilities
         Err().Clear()
         Select Case MGlobal.errorHandlerType
             Case ErrorHandlerType.NonSilent
-                log(1, errorMsgWithoutPath)
+                log(g_LogLevel_Production, errorMsgWithoutPath)
                 ' Both texts use the default prefix, so the keys become PROE0021 and PROE0020.
                 MessageBox.Show(GetResourceText("0021") & Environment.NewLine & Environment.NewLine & errorMsg,
                                 GetResourceText("0020"), MessageBoxButtons.OK, MessageBoxIcon.Error)
             Case ErrorHandlerType.Silent
-                log(1, errorMsgWithoutPath)
+                log(g_LogLevel_Production, errorMsgWithoutPath)
                 errorMessage = errorMsg
             Case Else
-                log(1, errorMsgWithoutPath)
+                log(g_LogLevel_Production, errorMsgWithoutPath)
         End Select
         logEnd()
     End Sub
@@ -148,7 +148,7 @@ Module MUtilities
                 ' those steps log and may end in errorhandler.
                 initLogging()
 
-                logStart(1)
+                logStart(g_LogLevel_Production)
 
                 ' Set before the property reads below so that a missing property is reported
                 ' according to the configured silent mode.
@@ -177,7 +177,7 @@ Module MUtilities
                 ' Read without a fallback: a missing property throws and the remaining settings
                 ' are not read.
                 ConnectionIdPidFile = GetXPlmProperty("CreoParametricPDMPConnectionIdPIDFile")
-                log(5, String.Format("CreoParametricPDMPConnectionIdPIDFile defined as {0}", ConnectionIdPidFile))
+                log(g_LogLevel_BugTracing, String.Format("CreoParametricPDMPConnectionIdPIDFile defined as {0}", ConnectionIdPidFile))
 
                 ' A non-numeric threshold is ignored, and the previous value of
                 ' ThresholdCheckForNewlyAddedFiles stays in effect.
@@ -190,7 +190,7 @@ Module MUtilities
                     End Try
                 End If
                 m_init = True
-                logEnd(1)
+                logEnd(g_LogLevel_Production)
             End If
 
             initApplication = True
@@ -207,7 +207,7 @@ Module MUtilities
     Public Function releaseApplication() As Boolean
         Dim bSuccess As Boolean = False
         Try
-            logStart(1)
+            logStart(g_LogLevel_Production)
             If (m_init = True) Then
                 Dim xplmClassFact As CXPlmClassFactory = New CXPlmClassFactory()
                 ' A fresh factory is used for Destroy, since the factory that created xplmApp is
@@ -245,7 +245,7 @@ Module MUtilities
         Catch ex As Exception
             errorhandler(exception:=ex)
         Finally
-            logEnd(1)
+            logEnd(g_LogLevel_Production)
         End Try
         Return bSuccess
     End Function
@@ -256,7 +256,7 @@ Module MUtilities
     ''' </summary>
     Public Function connect(Optional modelFullName As String = Nothing) As Boolean
         Try
-            logStart(1)
+            logStart(g_LogLevel_Production)
 
             ' A model outside the current local vault folder forces a disconnect first, so the
             ' following connect can target the vault that holds it. The check is a
@@ -268,7 +268,7 @@ Module MUtilities
             End If
 
             If (Not m_connected) Then
-                log(8, "There was no connection to SOLIDWORKS PDM (via connect)")
+                log(g_LogLevel_Debug, "There was no connection to SOLIDWORKS PDM (via connect)")
                 Dim pDoc As IXPlmDocument = connectToSolidWorksPdm(modelFullName)
                 ' m_connected is only set when the reply carries a field collection; otherwise the
                 ' next call tries again.
@@ -291,7 +291,7 @@ Module MUtilities
             errorhandler(exc)
             Return False
         Finally
-            logEnd(1)
+            logEnd(g_LogLevel_Production)
         End Try
     End Function
 
@@ -302,12 +302,12 @@ Module MUtilities
     ''' </summary>
     Public Function connectToSolidWorksPdm(modelFullName As String) As IXPlmDocument
         Try
-            logStart(1)
+            logStart(g_LogLevel_Production)
             Dim pDoc As IXPlmDocument = New CXPlmDocument()
             Dim theDocument As IXPlmDocument = Nothing
 
             If (Not m_connected_to_PDMP) Then
-                log(8, "There was no connection to SOLIDWORKS PDM (via connectToSolidWorksPdm)")
+                log(g_LogLevel_Debug, "There was no connection to SOLIDWORKS PDM (via connectToSolidWorksPdm)")
 
                 ' ModelFullName is passed only when given, so the transaction mapping can use it
                 ' for this file.
@@ -342,7 +342,7 @@ Module MUtilities
             errorhandler(exc)
             Return New CXPlmDocument()
         Finally
-            logEnd(1)
+            logEnd(g_LogLevel_Production)
         End Try
     End Function
 
@@ -352,10 +352,10 @@ Module MUtilities
     ''' </summary>
     Public Function disconnect() As Boolean
         Try
-            logStart(1)
+            logStart(g_LogLevel_Production)
 
             If (m_connected) Then
-                log(8, "There was a connection to SOLIDWORKS PDM")
+                log(g_LogLevel_Debug, "There was a connection to SOLIDWORKS PDM")
 
                 Dim pDoc As IXPlmDocument = New CXPlmDocument()
                 Dim pInputParameterList As IParameterList
@@ -388,7 +388,7 @@ Module MUtilities
             errorhandler(exc)
             Return False
         Finally
-            logEnd(1)
+            logEnd(g_LogLevel_Production)
         End Try
     End Function
 
@@ -913,7 +913,7 @@ Module MUtilities
             xplmCAD.Save(modelFullName)
         Catch ex As Exception
             Dim errorMsg As String = FormatExceptionToString(ex)
-            log(1, errorMsg)
+            log(g_LogLevel_Production, errorMsg)
         Finally
             PostSaveAllEventEnabled = tmpPostSaveAllEventEnabled
             PostSaveEventEnabled = tmpPostSaveEventEnabled
@@ -1079,7 +1079,7 @@ Module MUtilities
                                 enumDocsCollab.Dispose()
                             End Try
 
-                            log(1, strBdr1.ToString())
+                            log(g_LogLevel_Production, strBdr1.ToString())
                             Throw New Exception("During check in PDMP ModelFullName was modified! See Details in Log!")
                         End If
                     Else
@@ -1432,7 +1432,7 @@ Module MUtilities
     Public Function openPdmpToolForSearching() As Boolean
         openPdmpToolForSearching = False
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
             If connect() = False Then Exit Function
             Dim processes = Process.GetProcessesByName("Search")
 
@@ -1478,7 +1478,7 @@ Module MUtilities
         Catch ex As Exception
             errorhandler(exception:=ex)
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Function
 
@@ -1490,7 +1490,7 @@ Module MUtilities
     Public Function openPDMPVault() As Boolean
         openPDMPVault = True
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
             Dim strTmp As String = String.Empty
             Dim pXplmDocColl As XPlmComDataTypes.IXPlmDocumentCollection = xplmCAD.GetSelectedComponents()
 
@@ -1503,7 +1503,7 @@ Module MUtilities
 
             Dim activeDoc As IXPlmDocument = getActiveDocumentIfFileIsStoredInVault(strTmp)
             If activeDoc Is Nothing Then
-                log(1, "No active document or file not stored in SOLIDWORKS PDMP.")
+                log(g_LogLevel_Production, "No active document or file not stored in SOLIDWORKS PDMP.")
                 ActivateCreoParametricWindow(strTmp)
                 openPDMPVault = False
             End If
@@ -1532,12 +1532,12 @@ Module MUtilities
                 End If
                 ActivateCreoParametricWindow(strTmp)
             Else
-                log(5, "Select in Explorer without current object is not possible.")
+                log(g_LogLevel_BugTracing, "Select in Explorer without current object is not possible.")
             End If
         Catch ex As Exception
             errorhandler(exception:=ex)
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Function
 
@@ -1689,7 +1689,7 @@ Module MUtilities
         getLocalVersions = False
         Try
             If comLog?.Enabled Then
-                logStart(5)
+                logStart(g_LogLevel_BugTracing)
             End If
 
             Dim headDoc As IXPlmDocument = New CXPlmDocument
@@ -1749,7 +1749,7 @@ Module MUtilities
             errorhandler(exception:=ex)
         Finally
             If comLog?.Enabled Then
-                logEnd(5)
+                logEnd(g_LogLevel_BugTracing)
             End If
         End Try
     End Function
@@ -1940,7 +1940,7 @@ Module MUtilities
             sourceAttributes.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "getDataCardVariables", Nothing)
             destinationAttributes.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "getDataCardVariable", oneFileAttributes)
             If destinationAttributes.ParameterList Is Nothing Then
-                log(8, "Transaction 'getDataCardVariable' does not supply any information.")
+                log(g_LogLevel_Debug, "Transaction 'getDataCardVariable' does not supply any information.")
                 Return Nothing
             End If
             log(3, String.Format("Result mapping for getDataCardVariable: {0}{1}", vbCrLf, destinationAttributes.ParameterList.toString))
@@ -2784,15 +2784,15 @@ Module MUtilities
 #Region "Set working local working directory when starting CAD"
 
     Public Sub setWorkingDirectoryOnStartup()
-        logStart(5)
+        logStart(g_LogLevel_BugTracing)
         ' Quotes are removed so a quoted value still works as a directory.
         Dim strTmp As String = Environment.GetEnvironmentVariable("xPlmWork")
         If (Not String.IsNullOrEmpty(strTmp)) Then
             strTmp = strTmp.Replace("""", "")
             xplmCAD.SetWorkingDirectory(strTmp)
-            log(5, String.Format("Set working directory to {0}", strTmp))
+            log(g_LogLevel_BugTracing, String.Format("Set working directory to {0}", strTmp))
         End If
-        logEnd(5)
+        logEnd(g_LogLevel_BugTracing)
     End Sub
 
 
@@ -2803,7 +2803,7 @@ Module MUtilities
     Public Function browseForPath() As String
         browseForPath = Nothing
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
             Dim pResultDoc As IXPlmDocument
             Dim pDoc As IXPlmDocument = New CXPlmDocument()
             pDoc.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "browseFolder", Nothing)
@@ -2819,7 +2819,7 @@ Module MUtilities
         Catch ex As Exception
             Return Nothing
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Function
 #End Region
@@ -2832,7 +2832,7 @@ Module MUtilities
     Public Function getVaultViews() As IXPlmDocument
         getVaultViews = Nothing
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
             If CurrentVaultViews Is Nothing Then
                 Dim pXPlmDocHead As IXPlmDocument = New CXPlmDocument
                 pXPlmDocHead.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "getVaultViews", Nothing)
@@ -2843,7 +2843,7 @@ Module MUtilities
         Catch ex As Exception
 
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Function
     ''' <summary>
@@ -3208,7 +3208,7 @@ Module MUtilities
     ''' </summary>
     Public Sub ShowInfoInInternalBrowser(recursive As Boolean)
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
             Dim mfn As String = String.Empty
             Dim infoPanelTemplate As String = GetXPlmProperty("CreoParametricPDMPPathToInfoTemplate")
 
@@ -3221,7 +3221,7 @@ Module MUtilities
 
             Dim activeDoc As IXPlmDocument = getActiveDocumentIfFileIsStoredInVault(mfn)
             If activeDoc Is Nothing Then
-                log(1, "No active document or file not stored in SOLIDWORKS PDMP.")
+                log(g_LogLevel_Production, "No active document or file not stored in SOLIDWORKS PDMP.")
                 ActivateCreoParametricWindow(mfn)
                 Exit Sub
             End If
@@ -3261,7 +3261,7 @@ Module MUtilities
                 '>>>Begin recursive>>>
                 Dim xplmDoc As IXPlmDocument = DoTraverseModel(mfn, MGlobal.TraverseMode.ForViewing)
                 If xplmDoc Is Nothing Then
-                    log(5, "TraverseModel produced Nothing")
+                    log(g_LogLevel_BugTracing, "TraverseModel produced Nothing")
                     Exit Sub
                 End If
                 'getPLMKnownStatus does not long need these information, but getLocalVersions without ModelFullName does not deliver any local version information
@@ -3338,7 +3338,7 @@ Module MUtilities
         Catch ex As Exception
             errorhandler(exception:=ex)
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Sub
 
@@ -3494,7 +3494,7 @@ Module MUtilities
     ''' </summary>
     Public Sub RegisterCreoParametricPDMPConnectionIdPIDFile()
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
             If ConnectionIdPidFile.Trim.Length > 0 Then
                 If IO.File.Exists(ConnectionIdPidFile) Then
                     Try
@@ -3516,7 +3516,7 @@ Module MUtilities
         Catch ex As Exception
             errorhandler(exception:=ex)
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Sub
 
@@ -3525,7 +3525,7 @@ Module MUtilities
     ''' </summary>
     Public Sub UnregisterCreoParametricPDMPConnectionIdPIDFile()
         Try
-            logStart(5)
+            logStart(g_LogLevel_BugTracing)
             If IO.File.Exists(ConnectionIdPidFile) Then
                 Try
                     IO.File.Delete(ConnectionIdPidFile)
@@ -3536,7 +3536,7 @@ Module MUtilities
         Catch ex As Exception
             errorhandler(exception:=ex)
         Finally
-            logEnd(5)
+            logEnd(g_LogLevel_BugTracing)
         End Try
     End Sub
 #End Region
