@@ -100,7 +100,7 @@ Module MState
             Dim doc As XPlmComDataTypes.IXPlmDocument = New XPlmComDataTypes.CXPlmDocument()
             doc.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "changeStates", Nothing)
             If doc.ParameterList Is Nothing Then
-                Call MUtilities.log(5, "ParameterList is Nothing")
+                Call MUtilities.log(g_LogLevel_BugTracing, "ParameterList is Nothing")
                 Exit Try
             End If
 
@@ -109,7 +109,7 @@ Module MState
             ' "changeStates" request.
             doc2.ParameterList = xplmUtilities.GetXmlParameterList(transactionXmlFile, "changeState", pXPlmDoc)
             If doc2.ParameterList Is Nothing Then
-                Call MUtilities.log(5, "ParameterList is Nothing")
+                Call MUtilities.log(g_LogLevel_BugTracing, "ParameterList is Nothing")
                 Exit Try
             End If
 

@@ -460,7 +460,7 @@ Module MUtilities
         If (comLog?.Enabled).HasValue AndAlso CType(comLog?.Enabled, Boolean) = True Then
             Dim theFrame As StackFrame = New StackTrace().GetFrame(1)
             Dim theMethod As Reflection.MethodBase = theFrame.GetMethod()
-            comLog.Enter(pdmpLoggingTagName, 1, theMethod.Name)
+            comLog.Enter(pdmpLoggingTagName, g_LogLevel_Production, theMethod.Name)
         End If
     End Sub
 
@@ -480,7 +480,7 @@ Module MUtilities
     ''' </summary>
     Public Sub logEnd()
         If (comLog?.Enabled).HasValue AndAlso CType(comLog?.Enabled, Boolean) = True Then
-            comLog.Leave(pdmpLoggingTagName, 1)
+            comLog.Leave(pdmpLoggingTagName, g_LogLevel_Production)
         End If
     End Sub
 
@@ -568,7 +568,7 @@ Module MUtilities
             If (prefix.Length > 0) Then
                 GetResourceText = xplmApp.GetMessage(String.Format("{0}{1}", prefix, idNumber))
             Else
-                GetResourceText = xplmApp.GetMessage(String.Format("{0}{1}", "PROE", idNumber))
+                GetResourceText = xplmApp.GetMessage(String.Format("{0}{1}", RESOURCE_IDENT, idNumber))
             End If
         Catch ex As Exception
             log(10, ex)
@@ -654,7 +654,7 @@ Module MUtilities
 
             If String.IsNullOrEmpty(caption) Then
                 caption = xplmUtilities.GetMessage("PDMP0023")
-                If String.IsNullOrEmpty(caption) Then caption = "SOLIDWORKS PDM"
+                If String.IsNullOrEmpty(caption) Then caption = MessageBoxCaption
             End If
 
             If (showErrors <> 0) Then
