@@ -54,8 +54,7 @@ Module MConvert
         End If
       End If
 
-      Dim creoParametric As ICreoParametric = xplmCAD
-      Dim savedFiles As IXPlmDocumentCollection = creoParametric.SaveAsViewFile(modelFullName, targetFormat, oOptions)
+      Dim savedFiles As IXPlmDocumentCollection = xplmCAD.SaveAsViewFile(modelFullName, targetFormat, oOptions)
       ' An empty collection of saved files is reported as a failed conversion.
       If savedFiles.Count > 0 Then
         log(g_LogLevel_BugTracing, "Converting finished successfully")
