@@ -371,7 +371,7 @@ Module MFileFormatPluginHandler
     ''' <summary>
     ''' The functions "AttribGet" receives a ParameterList from the Open3d Card and transfers the data
     ''' to Creo for reading the data of the document.
-    ''' The Creo solution gives back a ParameterList, which will be packed into a FENRATRADocument and will be returned to the Open3d Card.
+    ''' The Creo solution gives back a ParameterList, which will be packed into a XPlmDocument and will be returned to the Open3d Card.
     ''' </summary>
     ''' <param name="pInput"></param>
     ''' <param name="pOutput"></param>
@@ -679,7 +679,7 @@ Module MFileFormatPluginHandler
     ''' <summary>
     ''' The functions "AttribSet" receives a ParameterList from the Open3d Card and transfers the data
     ''' to Creo for reading the data of the document.
-    ''' The Creo solution gives back a ParameterList, which will be packed into a FENRATRADocument and will be returned to the Open3d Card.
+    ''' The Creo solution gives back a ParameterList, which will be packed into a XPlmDocument and will be returned to the Open3d Card.
     ''' </summary>
     ''' <param name="pInput"></param>
     ''' <param name="pOutput"></param>
@@ -862,7 +862,7 @@ Module MFileFormatPluginHandler
                         End If
                         pOutput.Children.Add(pdoc)
                     Else
-                        log(3, "No FENRATRADocument within RefGetAll-Result")
+                        log(3, "No XPlmDocument within RefGetAll-Result")
                     End If
                 Else
                     log(3, "No data within RefGetAll-Result")
@@ -1332,7 +1332,7 @@ Module MFileFormatPluginHandler
                         ' model or configuration from GetConfigInfo.
                         pOutput.Children = fldcol
                     Else
-                        log(3, "No FENRATRADocument within GetRefConfigInfo-Result")
+                        log(3, "No XPlmDocument within GetRefConfigInfo-Result")
                     End If
                 Else
                     log(3, "No data within GetRefConfigInfo-Result")
@@ -1385,9 +1385,9 @@ Module MFileFormatPluginHandler
             ' check if the file is already open - otherwise if the document is OnLoadTraverseGraph will be invoked and the part list will be processed an additional time
             _CheckFileIsOpenInCreo(fileFullNameToCheck, True)
 
-            Dim iFenraTraDoc As IXPlmDocument = traverseModelForConfigInfo(fileFullNameToCheck)
+            Dim iXPlmDoc As IXPlmDocument = traverseModelForConfigInfo(fileFullNameToCheck)
 
-            Dim CreoResult As IXPlmDocument = GetConfigInfoForModelFullname(fileFullNameToCheck, iFenraTraDoc)
+            Dim CreoResult As IXPlmDocument = GetConfigInfoForModelFullname(fileFullNameToCheck, iXPlmDoc)
             If Not CreoResult Is Nothing Then
                 resultScan.Add(CreoResult)
             End If
@@ -1403,8 +1403,8 @@ Module MFileFormatPluginHandler
             If stringEqualsIgnoreCase(strRetrieveConfigurationStructure, "GenericAndActiveConfiguration") AndAlso
                 Not String.IsNullOrEmpty(CurrentConfigurationFileName) Then
                 fileFullNameToCheck = CurrentConfigurationFileName
-                Dim iFenraTraDocStruct As IXPlmDocument = traverseModelForConfigInfo(fileFullNameToCheck)
-                Dim CreoResultStruct As IXPlmDocument = GetConfigInfoForModelFullname(fileFullNameToCheck, iFenraTraDocStruct)
+                Dim iXPlmDocStruct As IXPlmDocument = traverseModelForConfigInfo(fileFullNameToCheck)
+                Dim CreoResultStruct As IXPlmDocument = GetConfigInfoForModelFullname(fileFullNameToCheck, iXPlmDocStruct)
                 If Not CreoResultStruct Is Nothing Then
                     resultScan.Add(CreoResultStruct)
                 End If
@@ -1413,21 +1413,21 @@ Module MFileFormatPluginHandler
             'Documents for each config can be returned
             'This part should only be done if the traversed model was a concrete config like "model.asm<conf>"
             If stringEqualsIgnoreCase(strRetrieveConfigurationStructure, "GenericOnlyButUseItForAllConfigurations") AndAlso
-                Not iFenraTraDoc.ParameterList.StructureCollection Is Nothing AndAlso
-                Not iFenraTraDoc.ParameterList.StructureCollection.getItemByName("Member") Is Nothing AndAlso
-                Not iFenraTraDoc.ParameterList.StructureCollection.getItemByName("Member").FieldCollection Is Nothing Then
+                Not iXPlmDoc.ParameterList.StructureCollection Is Nothing AndAlso
+                Not iXPlmDoc.ParameterList.StructureCollection.getItemByName("Member") Is Nothing AndAlso
+                Not iXPlmDoc.ParameterList.StructureCollection.getItemByName("Member").FieldCollection Is Nothing Then
 
                 ' With "GenericOnlyButUseItForAllConfigurations", the first result is copied once
                 ' per member and only ModelConfiguration is replaced by the member name, so every
                 ' member reports the generic's children. A copy without that field is added
                 ' unchanged.
-                For Each fi As CField In iFenraTraDoc.ParameterList.StructureCollection.getItemByName("Member").FieldCollection
-                    Dim newFENRATRADoc As IXPlmDocument = CreoResult.clone
-                    Dim configField As IField = newFENRATRADoc.ParameterList.FieldCollection.getItemByName("ModelConfiguration")
+                For Each fi As CField In iXPlmDoc.ParameterList.StructureCollection.getItemByName("Member").FieldCollection
+                    Dim newXPlmDoc As IXPlmDocument = CreoResult.clone
+                    Dim configField As IField = newXPlmDoc.ParameterList.FieldCollection.getItemByName("ModelConfiguration")
                     If Not configField Is Nothing Then
                         configField.Value = fi.StringValue
                     End If
-                    resultScan.Add(newFENRATRADoc)
+                    resultScan.Add(newXPlmDoc)
                 Next
             End If
 
